@@ -1,11 +1,9 @@
 Imports System.Runtime.InteropServices
 
 ''' <summary>
-''' The Guid attribute must repeat ClassId. Registered COM clients find this class by that value, so
-''' changing either one breaks clients until they are re-registered or rebuilt.
+''' ComClass gives the class ClassId as its GUID. Registered COM clients find this class by that
+''' value, so changing it breaks clients until they are re-registered or rebuilt.
 ''' </summary>
-<Guid("181dc941-5c53-4b87-9657-e3f1fc718ee1")>
-<ClassInterface(ClassInterfaceType.None)>
 <ComClass(ComWrapEgar.ClassId, ComWrapEgar.InterfaceId, ComWrapEgar.EventsId)>
 Public Class ComWrapEgar
 

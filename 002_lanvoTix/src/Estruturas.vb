@@ -129,3 +129,241 @@ Public Class TransporteMateriasPerigosas
     Public Property ObservacoesUm As String
     Public Property Volumes As String
 End Class
+
+Public Class ConsultaEstabelecimentosInput
+    Public Property NifInterveniente As String
+    Public Property CodigoApa As String
+End Class
+
+Public Class ConsultaEstabelecimentosResult
+    Inherits Result
+    Public Property Nif As String
+    Public Property Nome As String
+    Public Property Estabelecimentos As New List(Of EstabelecimentoGuia)
+End Class
+
+Public Class EstabelecimentoGuia
+    Public Property AutorizaEmissao As Boolean
+    Public Property CodigoApa As String
+    Public Property CodPostalSede As String
+    Public Property LocalidadeSede As String
+    Public Property MoradaSede As String
+    Public Property Nif As String
+    Public Property Nome As String
+End Class
+
+Public Class ConsultaDadosTransportadorInput
+    Public Property Nif As String
+End Class
+
+Public Class ConsultaDadosTransportadorResult
+    Inherits Result
+    Public Property Nif As String
+    Public Property Nome As String
+End Class
+
+Public Class ConsultaLocaisRecolhaInput
+    Public Property Nif As String
+    Public Property CodigoAPA As String
+    Public Property CodigoInterno As String
+End Class
+
+Public Class ConsultaGuiasInput
+    Public Property CodApaEstabelecimento As String
+    Public Property CodigoEstado As String
+    Public Property CodInternoLocalRecolhaRetoma As String
+    Public Property DataEstado As String
+    Public Property Interveniente As String
+    Public Property NifInterveniente As String
+    Public Property NumeroElementos As Integer
+    Public Property PaginaPesquisar As Integer
+    Public Property PendentesAutorizacao As Boolean
+End Class
+
+''' <summary>
+''' The query on the local sync table. PendentesAutorizacao is -2 for all guides, -1 for those
+''' pending authorization and 0 for those that are not.
+''' </summary>
+Public Class ConsultaGuiasInputEx
+    Public Property CodApaEstabelecimento As String
+    Public Property CodigoEstado As String
+    Public Property CodInternoLocalRecolhaRetoma As String
+    Public Property DataEstado As String
+    Public Property Interveniente As String
+    Public Property NifInterveniente As String
+    Public Property NumeroElementos As Integer
+    Public Property PaginaPesquisar As Integer
+    Public Property PendentesAutorizacao As Integer
+End Class
+
+Public Class ConsultaGuiasOutput
+    Inherits Result
+    Public Property NumeroPagina As Integer
+    Public Property NumeroTotal As Integer
+    Public Property NumeroTotalPaginas As Integer
+    Public Property Guias As New List(Of Guia)
+End Class
+
+Public Class AceitarGuiaInput
+    Public Property NifInterveniente As String
+    Public Property IdGuia As New IdentificadorGuia
+    Public Property DataHoraFimTransporte As String
+End Class
+
+Public Class AceitarGuiaOutput
+    Inherits Result
+    Public Property Guia As New Guia
+End Class
+
+Public Class AnularGuiaInput
+    Public Property NifInterveniente As String
+    Public Property IdGuia As New IdentificadorGuia
+    Public Property Observacoes As String
+End Class
+
+Public Class AnularGuiaOutput
+    Inherits Result
+    Public Property Guia As New Guia
+End Class
+
+Public Class AutorizarGuiaInput
+    Public Property NifInterveniente As String
+    Public Property IdGuia As New IdentificadorGuia
+End Class
+
+Public Class AutorizarGuiaOutput
+    Inherits Result
+    Public Property Guia As New Guia
+End Class
+
+Public Class ConfirmarCorrecaoGuiaInput
+    Public Property NifInterveniente As String
+    Public Property IdGuia As New IdentificadorGuia
+End Class
+
+Public Class ConfirmarCorrecaoGuiaOutput
+    Inherits Result
+    Public Property Guia As New Guia
+End Class
+
+Public Class AssociarGuiaInput
+    Public Property NifInterveniente As String
+    Public Property IdGuia As New IdentificadorGuia
+    Public Property NumeroGuiaAssociada As String
+End Class
+
+Public Class AssociarGuiaOutput
+    Inherits Result
+    Public Property Guia As New Guia
+End Class
+
+''' <summary>
+''' The guide as it is sent to be issued. Every part and the carrier list exist from construction,
+''' because the wrapper fills them in place.
+''' </summary>
+Public Class GuiaInput
+    Public Property Remetente As New RemetenteInput
+    Public Property Destinatario As New DestinatarioGuiaInput
+    Public Property Transportadores As New List(Of TransportadorInput)
+    Public Property ResiduoTransportado As New ResiduoInput
+    Public Property TransporteMateriasPerigosas As New TransporteMateriasPerigosasInput
+    Public Property TipoProdutor As String
+End Class
+
+Public Class RemetenteInput
+    Public Property Nif As String
+    Public Property TipoRemetente As String
+    Public Property CodigoApaEstabelecimento As String
+    Public Property Morada As String
+    Public Property CodigoPostal As String
+    Public Property Localidade As String
+    Public Property CodigoLocal As String
+End Class
+
+Public Class DestinatarioGuiaInput
+    Public Property Nif As String
+    Public Property CodigoApa As String
+End Class
+
+Public Class TransportadorInput
+    Public Property DataHoraInicioTransporte As String
+    Public Property Matricula As String
+    Public Property Nif As String
+    Public Property NumeroOrdem As Integer
+End Class
+
+Public Class ResiduoInput
+    Public Property Designacao As String
+    Public Property CodigoResiduoLer As String
+    Public Property CodigoOperacao As String
+    Public Property Quantidade As Double
+    Public Property CodigoGrupo As String
+    Public Property NumPgl As String
+    Public Property Matricula As String
+End Class
+
+Public Class TransporteMateriasPerigosasInput
+    Public Property GrupoEmbalagem As String
+    Public Property NumeroOnu As String
+    Public Property ObservacoesDois As String
+    Public Property ObservacoesUm As String
+    Public Property Volumes As String
+End Class
+
+Public Class Remetente
+    Public Property CodigoPostal As String
+    Public Property Estabelecimento As New Estabelecimento
+    Public Property LocalRecolhaRetoma As New LocalRecolhaRetoma
+    Public Property Localidade As String
+    Public Property Morada As String
+    Public Property Nif As String
+    Public Property Nome As String
+    Public Property TipoRemetente As String
+End Class
+
+Public Class DestinatarioGuia
+    Inherits Remetente
+End Class
+
+Public Class Estabelecimento
+    Public Property CodigoAPA As String
+    Public Property NomeEstabelecimento As String
+End Class
+
+Public Class LocalRecolhaRetoma
+    Public Property CodigoInterno As String
+    Public Property Descricao As String
+End Class
+
+Public Class Transportador
+    Public Property DataHoraInicioTransporte As Date
+    Public Property DataValidade As Date
+    Public Property Matricula As String
+    Public Property Nif As String
+    Public Property Nome As String
+End Class
+
+Public Class Residuo
+    Public Property Designacao As String
+    Public Property CodigoResiduoLer As String
+    Public Property CodigoOperacao As String
+    Public Property Quantidade As Double
+    Public Property CodigoGrupo As String
+    Public Property DescricaoGrupo As String
+    Public Property DescricaoResiduo As String
+    Public Property DescricaoOperacao As String
+    Public Property NumPgl As String
+    Public Property Matricula As String
+End Class
+
+Public Class ResiduoCorrigido
+    Public Property CodigoResiduoLerCorrigido As String
+    Public Property CodigoOperacaoCorrigido As String
+    Public Property QuantidadeCorrigido As Double
+    Public Property CodigoGrupoCorrigido As String
+    Public Property DescricaoGrupo As String
+    Public Property DescricaoResiduo As String
+    Public Property DescricaoOperacao As String
+    Public Property NumPglCorrigido As String
+    Public Property MatriculaCorrigida As String
+End Class

@@ -58,13 +58,13 @@ Public Class Egar
                 res = ExtraiResults_ConsultaEstabelecimentos(xmlresponse)
             Else
                 res = New ConsultaEstabelecimentosResult
-                res.ResTipo = Result.EnumResultType.Erro
+                res.ResTipo = Result.EnumResultType.[error]
                 res.ResMensagem = "ConsultaEstabelecimentos :: " & httpResponse.StatusCode & " " & httpResponse.StatusDescription
             End If
 
         Catch ex As Exception
             res = New ConsultaEstabelecimentosResult
-            res.ResTipo = Result.EnumResultType.Erro
+            res.ResTipo = Result.EnumResultType.[error]
             res.ResMensagem = "ConsultaEstabelecimentos :: " & ex.Message
             If Not IsNothing(ex.InnerException) Then
                 res.ResMensagem += vbCrLf + ex.InnerException.Message
@@ -103,13 +103,13 @@ Public Class Egar
                 res = ExtraiResults_ConsultaDadosTransportador(xmlresponse)
             Else
                 res = New ConsultaDadosTransportadorResult
-                res.ResTipo = Result.EnumResultType.Erro
+                res.ResTipo = Result.EnumResultType.[error]
                 res.ResMensagem = "ConsultaDadosTransportador :: " & httpResponse.StatusCode & " " & httpResponse.StatusDescription
             End If
 
         Catch ex As Exception
             res = New ConsultaDadosTransportadorResult
-            res.ResTipo = Result.EnumResultType.Erro
+            res.ResTipo = Result.EnumResultType.[error]
             res.ResMensagem = "ConsultaDadosTransportador :: " & ex.Message
             If Not IsNothing(ex.InnerException) Then
                 res.ResMensagem += vbCrLf + ex.InnerException.Message
@@ -148,13 +148,13 @@ Public Class Egar
                 res = ExtraiResults_ConsultaLocaisRecolhaRetoma(xmlresponse)
             Else
                 res = New ConsultaLocaisRecolhaResult
-                res.ResTipo = Result.EnumResultType.Erro
+                res.ResTipo = Result.EnumResultType.[error]
                 res.ResMensagem = "ConsultaLocaisRecolhaRetoma :: " & httpResponse.StatusCode & " " & httpResponse.StatusDescription
             End If
 
         Catch ex As Exception
             res = New ConsultaLocaisRecolhaResult
-            res.ResTipo = Result.EnumResultType.Erro
+            res.ResTipo = Result.EnumResultType.[error]
             res.ResMensagem = "ConsultaLocaisRecolhaRetoma :: " & ex.Message
             If Not IsNothing(ex.InnerException) Then
                 res.ResMensagem += vbCrLf + ex.InnerException.Message
@@ -215,7 +215,7 @@ Public Class Egar
             res.NumeroTotal = res.Guias.Count
         Catch ex As Exception
             res = New ConsultaGuiasOutput
-            res.ResTipo = Result.EnumResultType.Erro
+            res.ResTipo = Result.EnumResultType.[error]
             res.ResMensagem = "ConsultaGuiasSync :: " & ex.Message
             If Not IsNothing(ex.InnerException) Then
                 res.ResMensagem += vbCrLf + ex.InnerException.Message
@@ -255,13 +255,13 @@ Public Class Egar
                 res = ExtraiResults_ConsultaGuias(xmlresponse)
             Else
                 res = New ConsultaGuiasOutput
-                res.ResTipo = Result.EnumResultType.Erro
+                res.ResTipo = Result.EnumResultType.[error]
                 res.ResMensagem = "ConsultaGuias :: " & httpResponse.StatusCode & " " & httpResponse.StatusDescription
             End If
 
         Catch ex As Exception
             res = New ConsultaGuiasOutput
-            res.ResTipo = Result.EnumResultType.Erro
+            res.ResTipo = Result.EnumResultType.[error]
             res.ResMensagem = "ConsultaGuias :: " & ex.Message
             If Not IsNothing(ex.InnerException) Then
                 res.ResMensagem += vbCrLf + ex.InnerException.Message
@@ -300,13 +300,13 @@ Public Class Egar
                 res = ExtraiResults_EmitirGuia(xmlresponse)
             Else
                 res = New EmitirGuiaOutput
-                res.ResTipo = Result.EnumResultType.Erro
+                res.ResTipo = Result.EnumResultType.[error]
                 res.ResMensagem = "EmitirGuia :: " & httpResponse.StatusCode & " " & httpResponse.StatusDescription
             End If
 
         Catch ex As Exception
             res = New EmitirGuiaOutput
-            res.ResTipo = Result.EnumResultType.Erro
+            res.ResTipo = Result.EnumResultType.[error]
             res.ResMensagem = "EmitirGuia :: " & ex.Message
             If Not IsNothing(ex.InnerException) Then
                 res.ResMensagem += vbCrLf + ex.InnerException.Message
@@ -345,13 +345,13 @@ Public Class Egar
                 res = ExtraiResults_CorrigirGuia(xmlresponse)
             Else
                 res = New CorrigirGuiaOutput
-                res.ResTipo = Result.EnumResultType.Erro
+                res.ResTipo = Result.EnumResultType.[error]
                 res.ResMensagem = "CorrigirGuia :: " & httpResponse.StatusCode & " " & httpResponse.StatusDescription
             End If
 
         Catch ex As Exception
             res = New CorrigirGuiaOutput
-            res.ResTipo = Result.EnumResultType.Erro
+            res.ResTipo = Result.EnumResultType.[error]
             res.ResMensagem = "CorrigirGuia :: " & ex.Message
             If Not IsNothing(ex.InnerException) Then
                 res.ResMensagem += vbCrLf + ex.InnerException.Message
@@ -390,13 +390,13 @@ Public Class Egar
                 res = ExtraiResults_AceitarGuia(xmlresponse)
             Else
                 res = New AceitarGuiaOutput
-                res.ResTipo = Result.EnumResultType.Erro
+                res.ResTipo = Result.EnumResultType.[error]
                 res.ResMensagem = "AceitarGuia :: " & httpResponse.StatusCode & " " & httpResponse.StatusDescription
             End If
 
         Catch ex As Exception
             res = New AceitarGuiaOutput
-            res.ResTipo = Result.EnumResultType.Erro
+            res.ResTipo = Result.EnumResultType.[error]
             res.ResMensagem = "AceitarGuia :: " & ex.Message
             If Not IsNothing(ex.InnerException) Then
                 res.ResMensagem += vbCrLf + ex.InnerException.Message
@@ -435,13 +435,13 @@ Public Class Egar
                 res = ExtraiResults_AnularGuia(xmlresponse)
             Else
                 res = New AnularGuiaOutput
-                res.ResTipo = Result.EnumResultType.Erro
+                res.ResTipo = Result.EnumResultType.[error]
                 res.ResMensagem = "AnularGuia :: " & httpResponse.StatusCode & " " & httpResponse.StatusDescription
             End If
 
         Catch ex As Exception
             res = New AnularGuiaOutput
-            res.ResTipo = Result.EnumResultType.Erro
+            res.ResTipo = Result.EnumResultType.[error]
             res.ResMensagem = "AnularGuia :: " & ex.Message
             If Not IsNothing(ex.InnerException) Then
                 res.ResMensagem += vbCrLf + ex.InnerException.Message
@@ -480,13 +480,13 @@ Public Class Egar
                 res = ExtraiResults_AutorizarGuia(xmlresponse)
             Else
                 res = New AutorizarGuiaOutput
-                res.ResTipo = Result.EnumResultType.Erro
+                res.ResTipo = Result.EnumResultType.[error]
                 res.ResMensagem = "AutorizarGuia :: " & httpResponse.StatusCode & " " & httpResponse.StatusDescription
             End If
 
         Catch ex As Exception
             res = New AutorizarGuiaOutput
-            res.ResTipo = Result.EnumResultType.Erro
+            res.ResTipo = Result.EnumResultType.[error]
             res.ResMensagem = "AutorizarGuia :: " & ex.Message
             If Not IsNothing(ex.InnerException) Then
                 res.ResMensagem += vbCrLf + ex.InnerException.Message
@@ -525,13 +525,13 @@ Public Class Egar
                 res = ExtraiResults_RejeitarGuia(xmlresponse)
             Else
                 res = New RejeitarGuiaOutput
-                res.ResTipo = Result.EnumResultType.Erro
+                res.ResTipo = Result.EnumResultType.[error]
                 res.ResMensagem = "RejeitarGuia :: " & httpResponse.StatusCode & " " & httpResponse.StatusDescription
             End If
 
         Catch ex As Exception
             res = New RejeitarGuiaOutput
-            res.ResTipo = Result.EnumResultType.Erro
+            res.ResTipo = Result.EnumResultType.[error]
             res.ResMensagem = "RejeitarGuia :: " & ex.Message
             If Not IsNothing(ex.InnerException) Then
                 res.ResMensagem += vbCrLf + ex.InnerException.Message
@@ -570,13 +570,13 @@ Public Class Egar
                 res = ExtraiResults_ConfirmarCorrecaoGuia(xmlresponse)
             Else
                 res = New ConfirmarCorrecaoGuiaOutput
-                res.ResTipo = Result.EnumResultType.Erro
+                res.ResTipo = Result.EnumResultType.[error]
                 res.ResMensagem = "ConfirmarCorrecaoGuia :: " & httpResponse.StatusCode & " " & httpResponse.StatusDescription
             End If
 
         Catch ex As Exception
             res = New ConfirmarCorrecaoGuiaOutput
-            res.ResTipo = Result.EnumResultType.Erro
+            res.ResTipo = Result.EnumResultType.[error]
             res.ResMensagem = "ConfirmarCorrecaoGuia :: " & ex.Message
             If Not IsNothing(ex.InnerException) Then
                 res.ResMensagem += vbCrLf + ex.InnerException.Message
@@ -615,13 +615,13 @@ Public Class Egar
                 res = ExtraiResults_NegarCorrecaoGuia(xmlresponse)
             Else
                 res = New NegarCorrecaoGuiaOutput
-                res.ResTipo = Result.EnumResultType.Erro
+                res.ResTipo = Result.EnumResultType.[error]
                 res.ResMensagem = "NegarCorrecaoGuia :: " & httpResponse.StatusCode & " " & httpResponse.StatusDescription
             End If
 
         Catch ex As Exception
             res = New NegarCorrecaoGuiaOutput
-            res.ResTipo = Result.EnumResultType.Erro
+            res.ResTipo = Result.EnumResultType.[error]
             res.ResMensagem = "NegarCorrecaoGuia :: " & ex.Message
             If Not IsNothing(ex.InnerException) Then
                 res.ResMensagem += vbCrLf + ex.InnerException.Message
@@ -660,13 +660,13 @@ Public Class Egar
                 res = ExtraiResults_ConsultaDetalheGuia(xmlresponse)
             Else
                 res = New ConsultaGuiaDetalheOutput
-                res.ResTipo = Result.EnumResultType.Erro
+                res.ResTipo = Result.EnumResultType.[error]
                 res.ResMensagem = "ConsultaDetalheGuia :: " & httpResponse.StatusCode & " " & httpResponse.StatusDescription
             End If
 
         Catch ex As Exception
             res = New ConsultaGuiaDetalheOutput
-            res.ResTipo = Result.EnumResultType.Erro
+            res.ResTipo = Result.EnumResultType.[error]
             res.ResMensagem = "ConsultaDetalheGuia :: " & ex.Message
             If Not IsNothing(ex.InnerException) Then
                 res.ResMensagem += vbCrLf + ex.InnerException.Message
@@ -705,13 +705,13 @@ Public Class Egar
                 res = ExtraiResults_AssociarGuia(xmlresponse)
             Else
                 res = New AssociarGuiaOutput
-                res.ResTipo = Result.EnumResultType.Erro
+                res.ResTipo = Result.EnumResultType.[error]
                 res.ResMensagem = "AssociarGuia :: " & httpResponse.StatusCode & " " & httpResponse.StatusDescription
             End If
 
         Catch ex As Exception
             res = New AssociarGuiaOutput
-            res.ResTipo = Result.EnumResultType.Erro
+            res.ResTipo = Result.EnumResultType.[error]
             res.ResMensagem = "AssociarGuia :: " & ex.Message
             If Not IsNothing(ex.InnerException) Then
                 res.ResMensagem += vbCrLf + ex.InnerException.Message
@@ -1264,13 +1264,13 @@ Public Class Egar
         If Not IsNothing(nresult) Then
             Integer.TryParse(nresult.InnerText, codigoretorno)
             res.ResErro = codigoretorno
-            If res.ResErro = 200 Then res.ResTipo = Result.EnumResultType.Sucesso
+            If res.ResErro = 200 Then res.ResTipo = Result.EnumResultType.success
         End If
         'Descrição
         nresult = xmlresponse.SelectSingleNode(sValue & "descResultado")
         If Not IsNothing(nresult) Then res.ResMensagem = nresult.InnerText
         'erro
-        If res.ResTipo <> Result.EnumResultType.Sucesso Then
+        If res.ResTipo <> Result.EnumResultType.success Then
             nresult = xmlresponse.SelectSingleNode("//return/erroList")
             Dim arrnodes = xmlresponse.SelectNodes("//return/erroList")
             For Each nresult In arrnodes
@@ -1478,7 +1478,7 @@ Public Class Egar
         res.ResTipo = resfinal.ResTipo
         res.ResErro = resfinal.ResErro
         res.ResMensagem = resfinal.ResMensagem
-        If resfinal.ResTipo = Result.EnumResultType.Sucesso Then
+        If resfinal.ResTipo = Result.EnumResultType.success Then
 
             nresult = xmlresponse.SelectSingleNode("//return/nif")
             If Not IsNothing(nresult) Then
@@ -1528,7 +1528,7 @@ Public Class Egar
         res.ResTipo = resfinal.ResTipo
         res.ResErro = resfinal.ResErro
         res.ResMensagem = resfinal.ResMensagem
-        If resfinal.ResTipo = Result.EnumResultType.Sucesso Then
+        If resfinal.ResTipo = Result.EnumResultType.success Then
 
             nresult = xmlresponse.SelectSingleNode("//transportador/nif")
             If Not IsNothing(nresult) Then
@@ -1558,7 +1558,7 @@ Public Class Egar
         res.ResTipo = resfinal.ResTipo
         res.ResErro = resfinal.ResErro
         res.ResMensagem = resfinal.ResMensagem
-        If resfinal.ResTipo = Result.EnumResultType.Sucesso Then
+        If resfinal.ResTipo = Result.EnumResultType.success Then
             nresult = xmlresponse.SelectSingleNode("//return/nif")
             If Not IsNothing(nresult) Then
                 res.Nif = nresult.InnerText
@@ -1615,7 +1615,7 @@ Public Class Egar
         res.ResTipo = resfinal.ResTipo
         res.ResErro = resfinal.ResErro
         res.ResMensagem = resfinal.ResMensagem
-        If resfinal.ResTipo = Result.EnumResultType.Sucesso Then
+        If resfinal.ResTipo = Result.EnumResultType.success Then
             nresult = xmlresponse.SelectSingleNode("//return/numeroPagina")
             If Not IsNothing(nresult) Then
                 res.NumeroPagina = 0
@@ -1651,7 +1651,7 @@ Public Class Egar
         res.ResTipo = resfinal.ResTipo
         res.ResErro = resfinal.ResErro
         res.ResMensagem = resfinal.ResMensagem
-        If resfinal.ResTipo = Result.EnumResultType.Sucesso Then
+        If resfinal.ResTipo = Result.EnumResultType.success Then
             Dim nresult As XmlNode = xmlresponse.SelectSingleNode("//return/guia")
             res.Guia = ExtraiResults_CommomGuia(nresult, True)
         End If
@@ -1665,7 +1665,7 @@ Public Class Egar
         res.ResTipo = resfinal.ResTipo
         res.ResErro = resfinal.ResErro
         res.ResMensagem = resfinal.ResMensagem
-        If resfinal.ResTipo = Result.EnumResultType.Sucesso Then
+        If resfinal.ResTipo = Result.EnumResultType.success Then
             Dim nresult As XmlNode = xmlresponse.SelectSingleNode("//return/guia")
             res.Guia = ExtraiResults_CommomGuia(nresult, True)
         End If
@@ -1679,7 +1679,7 @@ Public Class Egar
         res.ResTipo = resfinal.ResTipo
         res.ResErro = resfinal.ResErro
         res.ResMensagem = resfinal.ResMensagem
-        If resfinal.ResTipo = Result.EnumResultType.Sucesso Then
+        If resfinal.ResTipo = Result.EnumResultType.success Then
             Dim nresult As XmlNode = xmlresponse.SelectSingleNode("//return/guia")
             res.Guia = ExtraiResults_CommomGuia(nresult, True)
         End If
@@ -1693,7 +1693,7 @@ Public Class Egar
         res.ResTipo = resfinal.ResTipo
         res.ResErro = resfinal.ResErro
         res.ResMensagem = resfinal.ResMensagem
-        If resfinal.ResTipo = Result.EnumResultType.Sucesso Then
+        If resfinal.ResTipo = Result.EnumResultType.success Then
             Dim nresult As XmlNode = xmlresponse.SelectSingleNode("//return/guia")
             res.Guia = ExtraiResults_CommomGuia(nresult, True)
         End If
@@ -1707,7 +1707,7 @@ Public Class Egar
         res.ResTipo = resfinal.ResTipo
         res.ResErro = resfinal.ResErro
         res.ResMensagem = resfinal.ResMensagem
-        If resfinal.ResTipo = Result.EnumResultType.Sucesso Then
+        If resfinal.ResTipo = Result.EnumResultType.success Then
             Dim nresult As XmlNode = xmlresponse.SelectSingleNode("//return/guia")
             res.Guia = ExtraiResults_CommomGuia(nresult, True)
         End If
@@ -1721,7 +1721,7 @@ Public Class Egar
         res.ResTipo = resfinal.ResTipo
         res.ResErro = resfinal.ResErro
         res.ResMensagem = resfinal.ResMensagem
-        If resfinal.ResTipo = Result.EnumResultType.Sucesso Then
+        If resfinal.ResTipo = Result.EnumResultType.success Then
             Dim nresult As XmlNode = xmlresponse.SelectSingleNode("//return/guia")
             res.Guia = ExtraiResults_CommomGuia(nresult, True)
         End If
@@ -1735,7 +1735,7 @@ Public Class Egar
         res.ResTipo = resfinal.ResTipo
         res.ResErro = resfinal.ResErro
         res.ResMensagem = resfinal.ResMensagem
-        If resfinal.ResTipo = Result.EnumResultType.Sucesso Then
+        If resfinal.ResTipo = Result.EnumResultType.success Then
             Dim nresult As XmlNode = xmlresponse.SelectSingleNode("//return/guia")
             res.Guia = ExtraiResults_CommomGuia(nresult, True)
         End If
@@ -1749,7 +1749,7 @@ Public Class Egar
         res.ResTipo = resfinal.ResTipo
         res.ResErro = resfinal.ResErro
         res.ResMensagem = resfinal.ResMensagem
-        If resfinal.ResTipo = Result.EnumResultType.Sucesso Then
+        If resfinal.ResTipo = Result.EnumResultType.success Then
             Dim nresult As XmlNode = xmlresponse.SelectSingleNode("//return/guia")
             res.Guia = ExtraiResults_CommomGuia(nresult, True)
         End If
@@ -1763,7 +1763,7 @@ Public Class Egar
         res.ResTipo = resfinal.ResTipo
         res.ResErro = resfinal.ResErro
         res.ResMensagem = resfinal.ResMensagem
-        If resfinal.ResTipo = Result.EnumResultType.Sucesso Then
+        If resfinal.ResTipo = Result.EnumResultType.success Then
             Dim nresult As XmlNode = xmlresponse.SelectSingleNode("//return/guia")
             res.Guia = ExtraiResults_CommomGuia(nresult, False)
         End If
@@ -1777,7 +1777,7 @@ Public Class Egar
         res.ResTipo = resfinal.ResTipo
         res.ResErro = resfinal.ResErro
         res.ResMensagem = resfinal.ResMensagem
-        If resfinal.ResTipo = Result.EnumResultType.Sucesso Then
+        If resfinal.ResTipo = Result.EnumResultType.success Then
             Dim nresult As XmlNode = xmlresponse.SelectSingleNode("//return/guia")
             res.Guia = ExtraiResults_CommomGuia(nresult, True)
         End If

@@ -60,7 +60,7 @@ Public Class SyncEgar
         ' the reset below is reached.
         Me.mEmSincronizacao = True
 
-        If Sincronizar.ResTipo = EnumResultType.Sucess Then Sincronizar = SincronizarGuias(eg)
+        If Sincronizar.ResTipo = EnumResultType.success Then Sincronizar = SincronizarGuias(eg)
         Me.mEmSincronizacao = False
     End Function
     ''' <summary>
@@ -89,7 +89,7 @@ Public Class SyncEgar
             ' history afterwards. History is keyed by (NumeroGuia, DataEstado), so saving the same
             ' old DataEstado twice for one guide collides on the key.
             SincronizarGuia = Me.DbTableGuiasUpdate(NumeroGuia, Estado, DataEstado, PendenteAutorizacao, Xmlresponsenew)
-            If SincronizarGuia.ResTipo = EnumResultType.Sucess Then
+            If SincronizarGuia.ResTipo = EnumResultType.success Then
                 SincronizarGuia = Me.DbTableGuiasHistInsert(NumeroGuia, DatadestadoVelho, XmlResponsevelho)
             End If
         Else
@@ -101,9 +101,9 @@ Public Class SyncEgar
         ' The PDF is fetched only after the row is saved. Insert and update both set PdfOk to 0,
         ' and only a successful download sets it to -1. A download or PdfOk failure lives only in
         ' r and does not change the returned result.
-        If SincronizarGuia.ResTipo = EnumResultType.Sucess Then
+        If SincronizarGuia.ResTipo = EnumResultType.success Then
             r = Me.SincronizarGuiaEmPDF(url, NifProdutor, NumeroGuia, ano)
-            If r.ResTipo = EnumResultType.Sucess Then
+            If r.ResTipo = EnumResultType.success Then
                 r = Me.DbTableGuiasPdfUpdate(NumeroGuia, -1)
             End If
         End If
@@ -160,7 +160,7 @@ Public Class SyncEgar
                 Dim TodasLidas As Boolean = False
                 Do While (Not TodasLidas)
                     Dim Output As ConsultaGuiasOutput = eg.ConsultaGuias(Input)
-                    If Output.ResTipo = EnumResultType.Sucess Then
+                    If Output.ResTipo = EnumResultType.success Then
                         For Each Guia In Output.Guias
                             ' DataEstado values are compared as text, so the newest date is the
                             ' one that sorts last; this only matches time order when every value
@@ -169,7 +169,7 @@ Public Class SyncEgar
                             DataGuia = IIf(DataGuia > Guia.DataEstado, DataGuia, Guia.DataEstado)
                         Next
 
-                        If SincronizarGuias.ResTipo = EnumResultType.Sucess Then
+                        If SincronizarGuias.ResTipo = EnumResultType.success Then
                             Input.PaginaPesquisar += 1
                             ' Paging stops once the page just read reaches the reported total. A
                             ' total of 0 or 1 ends the loop after the first call.
@@ -185,7 +185,7 @@ Public Class SyncEgar
                         SincronizarGuias.ResErro = Output.ResErro
                     End If
                 Loop
-                If SincronizarGuias.ResTipo <> EnumResultType.Sucess Then
+                If SincronizarGuias.ResTipo <> EnumResultType.success Then
                     Exit For
                 End If
             Next
@@ -232,10 +232,10 @@ Public Class SyncEgar
 
         Try
             If Not Me.DbTableExists("velvovo_EgarSyncControlo") Then CriarTabelasHistorico = DbTableControloCreate()
-            If CriarTabelasHistorico.ResTipo = EnumResultType.Sucess Then
+            If CriarTabelasHistorico.ResTipo = EnumResultType.success Then
                 If Not Me.DbTableExists("velvovo_EgarSyncGuias") Then CriarTabelasHistorico = DbTableGuiasCreate()
             End If
-            If CriarTabelasHistorico.ResTipo = EnumResultType.Sucess Then
+            If CriarTabelasHistorico.ResTipo = EnumResultType.success Then
                 If Not Me.DbTableExists("velvovo_EgarSyncGuiasHist") Then CriarTabelasHistorico = DbTableGuiasHistCreate()
             End If
 
