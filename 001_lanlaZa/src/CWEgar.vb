@@ -13,6 +13,9 @@ Friend Class CWEgar
         Dim resp As New CWResult
         Dim r As New lanvoTix.Result
         r = mEgar.Configuracao(t, u, p, BDServer, BDBaseDados, BDUser, BDPassword, Nif, folderspfds, seriepdfs)
+        resp.ResErro = r.ResErro
+        resp.ResTipo = r.ResTipo
+        resp.ResMensagem = r.ResMensagem
         Return resp
     End Function
 
@@ -20,6 +23,9 @@ Friend Class CWEgar
         Dim resp As New CWResult
         Dim r As lanvoTix.Result
         r = mEgar.Sincronizar()
+        resp.ResErro = r.ResErro
+        resp.ResTipo = r.ResTipo
+        resp.ResMensagem = r.ResMensagem
         Return resp
     End Function
 
@@ -445,6 +451,7 @@ Friend Class CWEgar
         gd.PendenteAutorizacao = g.PendenteAutorizacao
         gd.DataFimTransporte = g.DataFimTransporte
         gd.NifIntervinienteCriacao = g.NifIntervinienteCriacao
+        gd.PdfOk = g.PdfOk
 
     End Sub
 

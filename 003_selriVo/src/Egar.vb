@@ -10,7 +10,7 @@ Public Class Egar
     Private MileriaNif As String = "999999990"
     Private MileriaUserId As String = String.Empty
     Private MileriaPassword As String = String.Empty
-    Private Const MileriaEgarUrl As String = "https://siliamb.apambiente.pt/services/egar/GuiaAcompanhamentoWs/v2"
+    Private MileriaEgarUrl As String = If(Environment.GetEnvironmentVariable("EGAR_URL"), "https://siliamb.apambiente.pt/services/egar/GuiaAcompanhamentoWs/v2")
     Private SyncEg As SyncEgar
 
     Public Function Configuracao(t As String, u As String, p As String, BDServer As String, BDBaseDados As String, BDUser As String, BDPassword As String, Nif As String, folderspfds As String, seriepdfs As String) As Result
@@ -838,7 +838,7 @@ Public Class Egar
         If Not SyncEg.EmSincronizacao Then
             If Not IsNothing(p.PendentesAutorizacao) Then pendsinc = String.Format("<pendentesAutorizacao>{0}</pendentesAutorizacao>", p.PendentesAutorizacao.ToString.ToLower)
         End If
-        If Not IsNothing(p.DataEstado) Then
+        If p.DataEstado <> "" Then
             sBody = String.Format(sBody, MileriaTesteToken, p.NifInterveniente, p.CodigoEstado, p.Interveniente, p.PaginaPesquisar, p.DataEstado, pendsinc)
         Else
             sBody = String.Format(sBody, MileriaTesteToken, p.NifInterveniente, p.CodigoEstado, p.Interveniente, p.PaginaPesquisar, pendsinc)
@@ -1451,6 +1451,14 @@ Public Class Egar
                     res.DescricaoEstado = nresult.InnerText
                 Case "dataEstado"
                     res.DataEstado = nresult.InnerText
+                Case "comentarioDestinatario"
+                    res.ComentarioDestinatario = nresult.InnerText
+                Case "comentarioRemetente"
+                    res.ComentarioRemetente = nresult.InnerText
+                Case "comentarioEstado"
+                    res.ComentarioEstado = nresult.InnerText
+                Case "dataFimTransporte"
+                    res.DataFimTransporte = nresult.InnerText
                 Case "pendenteAutorizacao"
                     res.PendenteAutorizacao = CBool(nresult.InnerText)
                 Case "nifIntervinienteCriacao"
