@@ -427,7 +427,7 @@ Public Class CWConsultaGuiasInput
 
     Public Property NumeroElementos As Integer
 
-    Public Property PaginaPesquisar As Integer
+    Public Property PaginaPesquisar As String
 
     Public Property PendentesAutorizacao As Boolean
 
@@ -453,7 +453,7 @@ Public Class CWConsultaGuiasInputEx
 
     Public Property NumeroElementos As Integer
 
-    Public Property PaginaPesquisar As Integer
+    Public Property PaginaPesquisar As String
 
     Public Property PendentesAutorizacao As Integer
 

@@ -176,7 +176,7 @@ Public Class ConsultaGuiasInput
     Public Property Interveniente As String
     Public Property NifInterveniente As String
     Public Property NumeroElementos As Integer
-    Public Property PaginaPesquisar As Integer
+    Public Property PaginaPesquisar As String
     Public Property PendentesAutorizacao As Boolean
 End Class
 
@@ -192,7 +192,7 @@ Public Class ConsultaGuiasInputEx
     Public Property Interveniente As String
     Public Property NifInterveniente As String
     Public Property NumeroElementos As Integer
-    Public Property PaginaPesquisar As Integer
+    Public Property PaginaPesquisar As String
     Public Property PendentesAutorizacao As Integer
 End Class
 

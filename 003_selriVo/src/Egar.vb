@@ -1255,7 +1255,7 @@ Public Class Egar
 
     Private Function ExtraiResults_CommomResult(xmlresponse As XmlDocument) As Result
         'variáveis
-        Dim res As Result = New Result
+        Dim res As Result = New Result(Result.EnumResultType.[error], String.Empty)
         'Código retorno
         Dim nresult As XmlNode
         Dim sValue As String = "//return/result/"
