@@ -1584,6 +1584,8 @@ Public Class Egar
                     Select Case nchild.Name
                         Case "codigoAPA"
                             localns.CodigoAPA = nchild.InnerText
+                        Case "codigoFluxo"
+                            localns.CodigoFluxo = nchild.InnerText
                         Case "codigoInterno"
                             localns.CodigoInterno = nchild.InnerText
                         Case "codigoPostal"
