@@ -105,6 +105,7 @@ Public Class StandIns
     Public Sub Dispose() Implements IDisposable.Dispose
         Service.Stop()
         Sql.Stop()
+        Directory.Delete(Folder, True)
     End Sub
 
 End Class

@@ -79,6 +79,7 @@ Public Class SyncTests
             Assert.Equal(pending.NumeroGuia, Stored(erp, "P", -1).Guias.List(1).NumeroGuia)
             Assert.Equal(own.NumeroGuia, Stored(erp, "P", 0).Guias.List(1).NumeroGuia)
             Assert.Equal(1, Stored(erp, "P", 0).NumeroTotal)
+            Assert.Equal(2, Stored(erp, "P", 5).NumeroTotal)
             Assert.Equal(0, Stored(erp, "D").NumeroTotal)
         End Using
     End Sub
