@@ -87,6 +87,23 @@ Public Class SyncTests
     End Sub
 
     <Fact>
+    Public Sub GuidesAreIssuedAndStoredWhenTheLogFileCannotBeWritten()
+        Dim log = "C:\ISIDEBUG.TXT"
+        File.Delete(log)
+        Directory.CreateDirectory(log)
+        Try
+            Using s As New StandIns
+                IssueForNorte(s)
+                Dim r = s.Party(StandIns.Norte, "erp").Sincronizar()
+                Assert.True(r.ResTipo = CWResult.EnumResultType.success, r.ResMensagem)
+                Assert.Equal(6, s.Query("erp", "SELECT * FROM velvovo_EgarSyncGuias").Rows.Count)
+            End Using
+        Finally
+            Directory.Delete(log)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub SincronizarReportsAFailureAtTheService()
         Using s As New StandIns
             Dim erp As New ComWrapEgar

@@ -212,8 +212,9 @@ Public Class SyncEgar
             ' DownloadFile.
             pdfname = Me.mFolderPdfs & nifprodutor & "_GAR_" & NumeroGuia & Me.mSeriePdfs & ano & ".Pdf"
 
-            Dim client As WebClient = New WebClient
-            client.DownloadFile(url, pdfname)
+            Using client As WebClient = New WebClient
+                client.DownloadFile(url, pdfname)
+            End Using
 
         Catch ex As Exception
             SincronizarGuiaEmPDF.ResTipo = EnumResultType.Error
@@ -380,8 +381,6 @@ Public Class SyncEgar
         Dim sql As String = String.Empty
 
         Try
-            ' Log runs inside the Try, so a failure to write the log file turns this call into an
-            ' error result.
             Log("", "DbTableGuiasInsert NumeroGuia <" + NumeroGuia + ">")
             Log("", "DbTableGuiasInsert Estado <" + Estado + ">")
             Log("", "DbTableGuiasInsert DataEstado <" + DataEstado + ">")
@@ -552,9 +551,9 @@ Public Class SyncEgar
             End Using
 
         Catch ex As Exception
-            ' A failure with this HResult is dropped and the method still returns success, so the
-            ' caller goes on to the PDF download as if history had been written.
-            If ex.HResult = -2146232060 Then
+            ' A duplicate key (this old DataEstado is already in history) is dropped and the method
+            ' still returns success, so the caller goes on to the PDF download.
+            If TypeOf ex Is SqlException AndAlso CType(ex, SqlException).Number = 2627 Then
 
             Else
                 DbTableGuiasHistInsert.ResTipo = EnumResultType.Error
@@ -637,16 +636,19 @@ Public Class SyncEgar
 
     End Function
     ''' <summary>
-    ''' Appends to a fixed file with the date and the time as separate fields. Any I/O exception
-    ''' goes to the caller.
+    ''' Appends to a fixed file with the date and the time as separate fields. A file that cannot
+    ''' be written is skipped, so the log never turns a save into an error.
     ''' </summary>
     Private Sub Log(ByVal sFile As String, ByVal sTxt As String)
 
         Dim path As String = "C:\ISIDEBUG.TXT"
 
-        Using sw As StreamWriter = File.AppendText(path)
-            sw.WriteLine("{0} {1} :{2}", DateTime.Now.ToString("dd-MM-yyyy"), DateTime.Now.ToString("HH:mm:ss"), sTxt)
-        End Using
+        Try
+            Using sw As StreamWriter = File.AppendText(path)
+                sw.WriteLine("{0} {1} :{2}", DateTime.Now.ToString("dd-MM-yyyy"), DateTime.Now.ToString("HH:mm:ss"), sTxt)
+            End Using
+        Catch ex As Exception When TypeOf ex Is IOException OrElse TypeOf ex Is UnauthorizedAccessException
+        End Try
 
     End Sub
 
