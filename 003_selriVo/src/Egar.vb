@@ -34,7 +34,7 @@ Public Class Egar
         Dim res As ConsultaEstabelecimentosResult
         Dim xmlresponse As XmlDocument = New XmlDocument
         Dim request As HttpWebRequest
-        Dim response As WebResponse
+        Dim response As WebResponse = Nothing
         Dim httpResponse As HttpWebResponse
         Dim readStream As StreamReader
 
@@ -70,7 +70,7 @@ Public Class Egar
                 res.ResMensagem += vbCrLf + ex.InnerException.Message
             End If
         Finally
-
+            If Not IsNothing(response) Then response.Close()
         End Try
         Return res
     End Function
@@ -79,7 +79,7 @@ Public Class Egar
         Dim res As ConsultaDadosTransportadorResult
         Dim xmlresponse As XmlDocument = New XmlDocument
         Dim request As HttpWebRequest
-        Dim response As WebResponse
+        Dim response As WebResponse = Nothing
         Dim httpResponse As HttpWebResponse
         Dim readStream As StreamReader
 
@@ -115,7 +115,7 @@ Public Class Egar
                 res.ResMensagem += vbCrLf + ex.InnerException.Message
             End If
         Finally
-
+            If Not IsNothing(response) Then response.Close()
         End Try
         Return res
     End Function
@@ -124,7 +124,7 @@ Public Class Egar
         Dim res As ConsultaLocaisRecolhaResult
         Dim xmlresponse As XmlDocument = New XmlDocument
         Dim request As HttpWebRequest
-        Dim response As WebResponse
+        Dim response As WebResponse = Nothing
         Dim httpResponse As HttpWebResponse
         Dim readStream As StreamReader
 
@@ -160,7 +160,7 @@ Public Class Egar
                 res.ResMensagem += vbCrLf + ex.InnerException.Message
             End If
         Finally
-
+            If Not IsNothing(response) Then response.Close()
         End Try
         Return res
     End Function
@@ -230,7 +230,7 @@ Public Class Egar
         Dim res As ConsultaGuiasOutput
         Dim xmlresponse As XmlDocument = New XmlDocument
         Dim request As HttpWebRequest
-        Dim response As WebResponse
+        Dim response As WebResponse = Nothing
         Dim httpResponse As HttpWebResponse
         Dim readStream As StreamReader
 
@@ -267,7 +267,7 @@ Public Class Egar
                 res.ResMensagem += vbCrLf + ex.InnerException.Message
             End If
         Finally
-
+            If Not IsNothing(response) Then response.Close()
         End Try
         Return res
     End Function
@@ -276,7 +276,7 @@ Public Class Egar
         Dim res As EmitirGuiaOutput
         Dim xmlresponse As XmlDocument = New XmlDocument
         Dim request As HttpWebRequest
-        Dim response As WebResponse
+        Dim response As WebResponse = Nothing
         Dim httpResponse As HttpWebResponse
         Dim readStream As StreamReader
 
@@ -312,7 +312,7 @@ Public Class Egar
                 res.ResMensagem += vbCrLf + ex.InnerException.Message
             End If
         Finally
-
+            If Not IsNothing(response) Then response.Close()
         End Try
         Return res
     End Function
@@ -321,7 +321,7 @@ Public Class Egar
         Dim res As CorrigirGuiaOutput
         Dim xmlresponse As XmlDocument = New XmlDocument
         Dim request As HttpWebRequest
-        Dim response As WebResponse
+        Dim response As WebResponse = Nothing
         Dim httpResponse As HttpWebResponse
         Dim readStream As StreamReader
 
@@ -357,7 +357,7 @@ Public Class Egar
                 res.ResMensagem += vbCrLf + ex.InnerException.Message
             End If
         Finally
-
+            If Not IsNothing(response) Then response.Close()
         End Try
         Return res
     End Function
@@ -366,7 +366,7 @@ Public Class Egar
         Dim res As AceitarGuiaOutput
         Dim xmlresponse As XmlDocument = New XmlDocument
         Dim request As HttpWebRequest
-        Dim response As WebResponse
+        Dim response As WebResponse = Nothing
         Dim httpResponse As HttpWebResponse
         Dim readStream As StreamReader
 
@@ -402,7 +402,7 @@ Public Class Egar
                 res.ResMensagem += vbCrLf + ex.InnerException.Message
             End If
         Finally
-
+            If Not IsNothing(response) Then response.Close()
         End Try
         Return res
     End Function
@@ -411,7 +411,7 @@ Public Class Egar
         Dim res As AnularGuiaOutput
         Dim xmlresponse As XmlDocument = New XmlDocument
         Dim request As HttpWebRequest
-        Dim response As WebResponse
+        Dim response As WebResponse = Nothing
         Dim httpResponse As HttpWebResponse
         Dim readStream As StreamReader
 
@@ -447,7 +447,7 @@ Public Class Egar
                 res.ResMensagem += vbCrLf + ex.InnerException.Message
             End If
         Finally
-
+            If Not IsNothing(response) Then response.Close()
         End Try
         Return res
     End Function
@@ -456,7 +456,7 @@ Public Class Egar
         Dim res As AutorizarGuiaOutput
         Dim xmlresponse As XmlDocument = New XmlDocument
         Dim request As HttpWebRequest
-        Dim response As WebResponse
+        Dim response As WebResponse = Nothing
         Dim httpResponse As HttpWebResponse
         Dim readStream As StreamReader
 
@@ -492,7 +492,7 @@ Public Class Egar
                 res.ResMensagem += vbCrLf + ex.InnerException.Message
             End If
         Finally
-
+            If Not IsNothing(response) Then response.Close()
         End Try
         Return res
     End Function
@@ -501,7 +501,7 @@ Public Class Egar
         Dim res As RejeitarGuiaOutput
         Dim xmlresponse As XmlDocument = New XmlDocument
         Dim request As HttpWebRequest
-        Dim response As WebResponse
+        Dim response As WebResponse = Nothing
         Dim httpResponse As HttpWebResponse
         Dim readStream As StreamReader
 
@@ -537,7 +537,7 @@ Public Class Egar
                 res.ResMensagem += vbCrLf + ex.InnerException.Message
             End If
         Finally
-
+            If Not IsNothing(response) Then response.Close()
         End Try
         Return res
     End Function
@@ -546,7 +546,7 @@ Public Class Egar
         Dim res As ConfirmarCorrecaoGuiaOutput
         Dim xmlresponse As XmlDocument = New XmlDocument
         Dim request As HttpWebRequest
-        Dim response As WebResponse
+        Dim response As WebResponse = Nothing
         Dim httpResponse As HttpWebResponse
         Dim readStream As StreamReader
 
@@ -582,7 +582,7 @@ Public Class Egar
                 res.ResMensagem += vbCrLf + ex.InnerException.Message
             End If
         Finally
-
+            If Not IsNothing(response) Then response.Close()
         End Try
         Return res
     End Function
@@ -591,7 +591,7 @@ Public Class Egar
         Dim res As NegarCorrecaoGuiaOutput
         Dim xmlresponse As XmlDocument = New XmlDocument
         Dim request As HttpWebRequest
-        Dim response As WebResponse
+        Dim response As WebResponse = Nothing
         Dim httpResponse As HttpWebResponse
         Dim readStream As StreamReader
 
@@ -627,7 +627,7 @@ Public Class Egar
                 res.ResMensagem += vbCrLf + ex.InnerException.Message
             End If
         Finally
-
+            If Not IsNothing(response) Then response.Close()
         End Try
         Return res
     End Function
@@ -636,7 +636,7 @@ Public Class Egar
         Dim res As ConsultaGuiaDetalheOutput
         Dim xmlresponse As XmlDocument = New XmlDocument
         Dim request As HttpWebRequest
-        Dim response As WebResponse
+        Dim response As WebResponse = Nothing
         Dim httpResponse As HttpWebResponse
         Dim readStream As StreamReader
 
@@ -672,7 +672,7 @@ Public Class Egar
                 res.ResMensagem += vbCrLf + ex.InnerException.Message
             End If
         Finally
-
+            If Not IsNothing(response) Then response.Close()
         End Try
         Return res
     End Function
@@ -681,7 +681,7 @@ Public Class Egar
         Dim res As AssociarGuiaOutput
         Dim xmlresponse As XmlDocument = New XmlDocument
         Dim request As HttpWebRequest
-        Dim response As WebResponse
+        Dim response As WebResponse = Nothing
         Dim httpResponse As HttpWebResponse
         Dim readStream As StreamReader
 
@@ -717,7 +717,7 @@ Public Class Egar
                 res.ResMensagem += vbCrLf + ex.InnerException.Message
             End If
         Finally
-
+            If Not IsNothing(response) Then response.Close()
         End Try
         Return res
     End Function
@@ -967,7 +967,7 @@ Public Class Egar
             "   <volumes>{4}</volumes> " &
             "</transporteMateriasPerigosas> "
 
-                sMateriaPeligosa = String.Format(sMateriaPeligosa, rdrM.NumeroOnu, rdrM.GrupoEmbalagem, rdrM.ObservacoesUm, rdrM.ObservacoesDois, rdrM.Volumes)
+                sMateriaPeligosa = String.Format(sMateriaPeligosa, rdrM.NumeroOnu, rdrM.GrupoEmbalagem, SecurityElement.Escape(rdrM.ObservacoesUm), SecurityElement.Escape(rdrM.ObservacoesDois), rdrM.Volumes)
             End If
         End With
         rdrM = Nothing
@@ -1035,7 +1035,7 @@ Public Class Egar
             qtd = .DadosCorrigidos.Quantidade.ToString
             qtd = qtd.Replace(",", ".")
 
-            sBody = String.Format(sBody, MileriaTesteToken, .NifInterveniente, .IdGuia.NumeroGuia, .IdGuia.CodigoVerificacao, .DadosCorrigidos.CodigoResiduoLer, .DadosCorrigidos.CodigoOperacao, qtd, .DadosCorrigidos.CodigoGrupo, .DadosCorrigidos.NumPgl, .DadosCorrigidos.ComentarioDestinatario, .DataHoraFimTransporte)
+            sBody = String.Format(sBody, MileriaTesteToken, .NifInterveniente, .IdGuia.NumeroGuia, .IdGuia.CodigoVerificacao, .DadosCorrigidos.CodigoResiduoLer, .DadosCorrigidos.CodigoOperacao, qtd, .DadosCorrigidos.CodigoGrupo, .DadosCorrigidos.NumPgl, SecurityElement.Escape(.DadosCorrigidos.ComentarioDestinatario), .DataHoraFimTransporte)
         End With
         res = SoapEnvelop_BuildCommon(sBody)
         Return res
@@ -1091,7 +1091,7 @@ Public Class Egar
         sBody &= "           </v2:anularGuia>"
         sBody &= "       </soapenv:Body>"
         With p
-            sBody = String.Format(sBody, MileriaTesteToken, .NifInterveniente, .IdGuia.NumeroGuia, .IdGuia.CodigoVerificacao, p.Observacoes)
+            sBody = String.Format(sBody, MileriaTesteToken, .NifInterveniente, .IdGuia.NumeroGuia, .IdGuia.CodigoVerificacao, SecurityElement.Escape(p.Observacoes))
         End With
         res = SoapEnvelop_BuildCommon(sBody)
         Return res
@@ -1144,7 +1144,7 @@ Public Class Egar
         sBody &= "           </v2:rejeitarGuia>"
         sBody &= "       </soapenv:Body>"
         With p
-            sBody = String.Format(sBody, MileriaTesteToken, .NifInterveniente, .IdGuia.NumeroGuia, .IdGuia.CodigoVerificacao, .Comentariodestinatario)
+            sBody = String.Format(sBody, MileriaTesteToken, .NifInterveniente, .IdGuia.NumeroGuia, .IdGuia.CodigoVerificacao, SecurityElement.Escape(.Comentariodestinatario))
         End With
         res = SoapEnvelop_BuildCommon(sBody)
         Return res
@@ -1197,7 +1197,7 @@ Public Class Egar
         sBody &= "           </v2:negarCorrecaoGuia>"
         sBody &= "       </soapenv:Body>"
         With p
-            sBody = String.Format(sBody, MileriaTesteToken, .NifInterveniente, .IdGuia.NumeroGuia, .IdGuia.CodigoVerificacao, .ComentarioRemetente)
+            sBody = String.Format(sBody, MileriaTesteToken, .NifInterveniente, .IdGuia.NumeroGuia, .IdGuia.CodigoVerificacao, SecurityElement.Escape(.ComentarioRemetente))
         End With
         res = SoapEnvelop_BuildCommon(sBody)
         Return res
@@ -1311,7 +1311,7 @@ Public Class Egar
                                     Select Case nchild2.Name
                                         Case "codigoAPA"
                                             res.Remetente.Estabelecimento.CodigoAPA = nchild2.InnerText
-                                        Case "estabelecimento"
+                                        Case "nomeEstabelecimento"
                                             res.Remetente.Estabelecimento.NomeEstabelecimento = nchild2.InnerText
                                     End Select
                                 Next

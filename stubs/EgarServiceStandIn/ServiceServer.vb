@@ -111,9 +111,7 @@ Public Class ServiceServer
     Private Shared Sub Enviar(ctx As HttpListenerContext, estado As Integer, tipo As String, corpo As Byte())
         ctx.Response.StatusCode = estado
         ctx.Response.ContentType = tipo
-        ' SOAP answers go chunked: Egar never closes its responses, and Mono frees the pooled
-        ' connection (2 per host) only once it reads the terminating chunk.
-        If tipo.StartsWith("text/xml") Then ctx.Response.SendChunked = True Else ctx.Response.ContentLength64 = corpo.Length
+        ctx.Response.ContentLength64 = corpo.Length
         ctx.Response.OutputStream.Write(corpo, 0, corpo.Length)
         ctx.Response.OutputStream.Close()
     End Sub

@@ -167,7 +167,7 @@ Friend Class Servico
         Adds(g, "numeroGuia", num, "codigoGuia", codigo, "url", servidor.UrlPdf(num))
         Dim x = Add(g, "remetente")
         Adds(x, "codigoPostal", cp)
-        Adds(Add(x, "estabelecimento"), "codigoAPA", remApa, "estabelecimento", sR?.GetAttribute("nome"))
+        Adds(Add(x, "estabelecimento"), "codigoAPA", remApa, "nomeEstabelecimento", sR?.GetAttribute("nome"))
         Adds(x, "localidade", localidade, "morada", morada, "nif", eR.GetAttribute("nif"), "nome", eR.GetAttribute("nome"), "tipoRemetente", tipoRem)
         x = Add(g, "destinatario")
         Adds(x, "codigoPostal", sD.GetAttribute("codPostalSede"))
@@ -267,7 +267,7 @@ Friend Class Servico
                 "Guia de acompanhamento de resíduos - stand-in de teste (não é o serviço real)", "", "Número: " & numero,
                 "Estado: " & T("codigoEstado") & " - " & T("descricaoEstado") & " em " & T("dataEstado"),
                 "Pendente de autorização: " & If(T("pendenteAutorizacao") = "true", "sim", "não") & " - emitida por " & T("nifIntervinienteCriacao"),
-                "Remetente: " & T("remetente/nif") & " " & T("remetente/nome") & " - " & T("remetente/estabelecimento/estabelecimento"),
+                "Remetente: " & T("remetente/nif") & " " & T("remetente/nome") & " - " & T("remetente/estabelecimento/nomeEstabelecimento"),
                 "    " & T("remetente/morada") & ", " & T("remetente/codigoPostal") & " " & T("remetente/localidade"),
                 "Destinatário: " & T("destinatario/nif") & " " & T("destinatario/nome") & " - " & T("destinatario/estabelecimento/nomeEstabelecimento")}
             For Each x In Filhos(g, "transportadores")
