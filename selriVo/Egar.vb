@@ -6,7 +6,7 @@ Imports lanvoTix
 
 Public Class Egar
 
-    Private MileriaTesteToken As String = String.Empty
+    Private MileriaTokenCertificacao As String = String.Empty
     Private MileriaNif As String = "999999990"
     Private MileriaUserId As String = String.Empty
     Private MileriaPassword As String = String.Empty
@@ -15,7 +15,7 @@ Public Class Egar
 
     Public Function Configuracao(t As String, u As String, p As String, BDServer As String, BDBaseDados As String, BDUser As String, BDPassword As String, Nif As String, folderspfds As String, seriepdfs As String) As Result
         Dim res As Result = New Result
-        MileriaTesteToken = Desencripta(t)
+        MileriaTokenCertificacao = Desencripta(t)
         MileriaUserId = Desencripta(u)
         MileriaPassword = Desencripta(p)
         SyncEg = New SyncEgar
@@ -42,7 +42,7 @@ Public Class Egar
             request = BuildRequest()
 
             Dim encoder As New UTF8Encoding()
-            Dim postBytes As Byte() = encoder.GetBytes(SoapEnvelop_BuilConsultaEstabelecimentos(p))
+            Dim postBytes As Byte() = encoder.GetBytes(SoapEnvelop_BuildConsultaEstabelecimentos(p))
             request.ContentLength = postBytes.Length
             Dim requestStream As Stream = request.GetRequestStream()
             requestStream.Write(postBytes, 0, postBytes.Length)
@@ -87,7 +87,7 @@ Public Class Egar
             request = BuildRequest()
 
             Dim encoder As New UTF8Encoding()
-            Dim postBytes As Byte() = encoder.GetBytes(SoapEnvelop_BuilConsultaDadosTransportador(p))
+            Dim postBytes As Byte() = encoder.GetBytes(SoapEnvelop_BuildConsultaDadosTransportador(p))
             request.ContentLength = postBytes.Length
             Dim requestStream As Stream = request.GetRequestStream()
             requestStream.Write(postBytes, 0, postBytes.Length)
@@ -132,7 +132,7 @@ Public Class Egar
             request = BuildRequest()
 
             Dim encoder As New UTF8Encoding()
-            Dim postBytes As Byte() = encoder.GetBytes(SoapEnvelop_BuilConsultaLocaisRecolhaRetoma(p))
+            Dim postBytes As Byte() = encoder.GetBytes(SoapEnvelop_BuildConsultaLocaisRecolhaRetoma(p))
             request.ContentLength = postBytes.Length
             Dim requestStream As Stream = request.GetRequestStream()
             requestStream.Write(postBytes, 0, postBytes.Length)
@@ -169,13 +169,13 @@ Public Class Egar
         Dim res As ConsultaGuiasOutput = New ConsultaGuiasOutput
         Dim xmlresponse As XmlDocument = New XmlDocument
         Try
-            Dim ponteirosincro As Integer = p.PendentesAutorizacao
+            Dim pendenteAutorizacao As Integer = p.PendentesAutorizacao
             If Not p.PendentesAutorizacao = -2 And Not p.PendentesAutorizacao = -1 And p.PendentesAutorizacao <> 0 Then
-                ponteirosincro = -2
+                pendenteAutorizacao = -2
             End If
             If IsNothing(p.DataEstado) Then p.DataEstado = ""
 
-            Dim dtGuias As DataTable = SyncEg.GuiasSincronizadas(p.CodigoEstado, p.DataEstado, ponteirosincro)
+            Dim dtGuias As DataTable = SyncEg.GuiasSincronizadas(p.CodigoEstado, p.DataEstado, pendenteAutorizacao)
             For Each rdr As DataRow In dtGuias.Rows
                 Dim xmlstr As String = rdr("XmlResponse").ToString
                 Dim pdfOK As Integer = 0
@@ -187,7 +187,7 @@ Public Class Egar
 
                 For Each ncguia As XmlNode In xnodes
                     Dim g As Guia = New Guia
-                    g = ExtraiResults_CommomGuia(ncguia, False)
+                    g = ExtraiResults_CommonGuia(ncguia, False)
 
                     g.PdfOk = IIf(pdfOK = 0, False, True)
                     Select Case p.Interveniente.ToUpper
@@ -239,7 +239,7 @@ Public Class Egar
             request = BuildRequest()
 
             Dim encoder As New UTF8Encoding()
-            Dim postBytes As Byte() = encoder.GetBytes(SoapEnvelop_BuilConsultaGuias(p))
+            Dim postBytes As Byte() = encoder.GetBytes(SoapEnvelop_BuildConsultaGuias(p))
             request.ContentLength = postBytes.Length
             Dim requestStream As Stream = request.GetRequestStream()
             requestStream.Write(postBytes, 0, postBytes.Length)
@@ -284,7 +284,7 @@ Public Class Egar
             request = BuildRequest()
 
             Dim encoder As New UTF8Encoding()
-            Dim postBytes As Byte() = encoder.GetBytes(SoapEnvelop_BuilEmitirGuia(p))
+            Dim postBytes As Byte() = encoder.GetBytes(SoapEnvelop_BuildEmitirGuia(p))
             request.ContentLength = postBytes.Length
             Dim requestStream As Stream = request.GetRequestStream()
             requestStream.Write(postBytes, 0, postBytes.Length)
@@ -329,7 +329,7 @@ Public Class Egar
             request = BuildRequest()
 
             Dim encoder As New UTF8Encoding()
-            Dim postBytes As Byte() = encoder.GetBytes(SoapEnvelop_BuilCorrigirGuia(p))
+            Dim postBytes As Byte() = encoder.GetBytes(SoapEnvelop_BuildCorrigirGuia(p))
             request.ContentLength = postBytes.Length
             Dim requestStream As Stream = request.GetRequestStream()
             requestStream.Write(postBytes, 0, postBytes.Length)
@@ -374,7 +374,7 @@ Public Class Egar
             request = BuildRequest()
 
             Dim encoder As New UTF8Encoding()
-            Dim postBytes As Byte() = encoder.GetBytes(SoapEnvelop_BuilAceitarGuia(p))
+            Dim postBytes As Byte() = encoder.GetBytes(SoapEnvelop_BuildAceitarGuia(p))
             request.ContentLength = postBytes.Length
             Dim requestStream As Stream = request.GetRequestStream()
             requestStream.Write(postBytes, 0, postBytes.Length)
@@ -419,7 +419,7 @@ Public Class Egar
             request = BuildRequest()
 
             Dim encoder As New UTF8Encoding()
-            Dim postBytes As Byte() = encoder.GetBytes(SoapEnvelop_BuilAnularGuia(p))
+            Dim postBytes As Byte() = encoder.GetBytes(SoapEnvelop_BuildAnularGuia(p))
             request.ContentLength = postBytes.Length
             Dim requestStream As Stream = request.GetRequestStream()
             requestStream.Write(postBytes, 0, postBytes.Length)
@@ -464,7 +464,7 @@ Public Class Egar
             request = BuildRequest()
 
             Dim encoder As New UTF8Encoding()
-            Dim postBytes As Byte() = encoder.GetBytes(SoapEnvelop_BuilAutorizarGuia(p))
+            Dim postBytes As Byte() = encoder.GetBytes(SoapEnvelop_BuildAutorizarGuia(p))
             request.ContentLength = postBytes.Length
             Dim requestStream As Stream = request.GetRequestStream()
             requestStream.Write(postBytes, 0, postBytes.Length)
@@ -509,7 +509,7 @@ Public Class Egar
             request = BuildRequest()
 
             Dim encoder As New UTF8Encoding()
-            Dim postBytes As Byte() = encoder.GetBytes(SoapEnvelop_BuilRejeitarGuia(p))
+            Dim postBytes As Byte() = encoder.GetBytes(SoapEnvelop_BuildRejeitarGuia(p))
             request.ContentLength = postBytes.Length
             Dim requestStream As Stream = request.GetRequestStream()
             requestStream.Write(postBytes, 0, postBytes.Length)
@@ -554,7 +554,7 @@ Public Class Egar
             request = BuildRequest()
 
             Dim encoder As New UTF8Encoding()
-            Dim postBytes As Byte() = encoder.GetBytes(SoapEnvelop_BuilConfirmarCorrecaoGuia(p))
+            Dim postBytes As Byte() = encoder.GetBytes(SoapEnvelop_BuildConfirmarCorrecaoGuia(p))
             request.ContentLength = postBytes.Length
             Dim requestStream As Stream = request.GetRequestStream()
             requestStream.Write(postBytes, 0, postBytes.Length)
@@ -599,7 +599,7 @@ Public Class Egar
             request = BuildRequest()
 
             Dim encoder As New UTF8Encoding()
-            Dim postBytes As Byte() = encoder.GetBytes(SoapEnvelop_BuilNegarCorrecaoGuia(p))
+            Dim postBytes As Byte() = encoder.GetBytes(SoapEnvelop_BuildNegarCorrecaoGuia(p))
             request.ContentLength = postBytes.Length
             Dim requestStream As Stream = request.GetRequestStream()
             requestStream.Write(postBytes, 0, postBytes.Length)
@@ -644,7 +644,7 @@ Public Class Egar
             request = BuildRequest()
 
             Dim encoder As New UTF8Encoding()
-            Dim postBytes As Byte() = encoder.GetBytes(SoapEnvelop_BuilConsultaDetalheGuia(p))
+            Dim postBytes As Byte() = encoder.GetBytes(SoapEnvelop_BuildConsultaDetalheGuia(p))
             request.ContentLength = postBytes.Length
             Dim requestStream As Stream = request.GetRequestStream()
             requestStream.Write(postBytes, 0, postBytes.Length)
@@ -689,7 +689,7 @@ Public Class Egar
             request = BuildRequest()
 
             Dim encoder As New UTF8Encoding()
-            Dim postBytes As Byte() = encoder.GetBytes(SoapEnvelop_BuilAssociarGuia(p))
+            Dim postBytes As Byte() = encoder.GetBytes(SoapEnvelop_BuildAssociarGuia(p))
             request.ContentLength = postBytes.Length
             Dim requestStream As Stream = request.GetRequestStream()
             requestStream.Write(postBytes, 0, postBytes.Length)
@@ -751,7 +751,7 @@ Public Class Egar
         Return res
     End Function
 
-    Private Function SoapEnvelop_BuilConsultaEstabelecimentos(p As ConsultaEstabelecimentosInput) As String
+    Private Function SoapEnvelop_BuildConsultaEstabelecimentos(p As ConsultaEstabelecimentosInput) As String
         Dim res As String = String.Empty
         Dim sBody As String = String.Empty
         p.CodigoApa = IIf(IsNothing(p.CodigoApa), "", p.CodigoApa)
@@ -766,12 +766,12 @@ Public Class Egar
         sBody &= "                      </arg0>"
         sBody &= "           </v2:consultaEstabelecimentos>"
         sBody &= "       </soapenv:Body>"
-        sBody = String.Format(sBody, MileriaTesteToken, p.NifInterveniente, p.CodigoApa)
+        sBody = String.Format(sBody, MileriaTokenCertificacao, p.NifInterveniente, p.CodigoApa)
         res = SoapEnvelop_BuildCommon(sBody)
         Return res
     End Function
 
-    Private Function SoapEnvelop_BuilConsultaDadosTransportador(p As ConsultaDadosTransportadorInput) As String
+    Private Function SoapEnvelop_BuildConsultaDadosTransportador(p As ConsultaDadosTransportadorInput) As String
         Dim res As String = String.Empty
         Dim sBody As String = String.Empty
         sBody &= "       <soapenv:Body>"
@@ -783,12 +783,12 @@ Public Class Egar
         sBody &= "                      </arg0>"
         sBody &= "           </v2:consultaDadosTransportador>"
         sBody &= "       </soapenv:Body>"
-        sBody = String.Format(sBody, MileriaTesteToken, p.Nif)
+        sBody = String.Format(sBody, MileriaTokenCertificacao, p.Nif)
         res = SoapEnvelop_BuildCommon(sBody)
         Return res
     End Function
 
-    Private Function SoapEnvelop_BuilConsultaLocaisRecolhaRetoma(p As ConsultaLocaisRecolhaInput) As String
+    Private Function SoapEnvelop_BuildConsultaLocaisRecolhaRetoma(p As ConsultaLocaisRecolhaInput) As String
         Dim res As String = String.Empty
         Dim sBody As String = String.Empty
         p.CodigoAPA = IIf(IsNothing(p.CodigoAPA), "", p.CodigoAPA)
@@ -804,12 +804,12 @@ Public Class Egar
         sBody &= "                      </arg0>"
         sBody &= "           </v2:consultaLocaisRecolhaRetoma>"
         sBody &= "       </soapenv:Body>"
-        sBody = String.Format(sBody, MileriaTesteToken, p.Nif, p.CodigoInterno, p.CodigoAPA)
+        sBody = String.Format(sBody, MileriaTokenCertificacao, p.Nif, p.CodigoInterno, p.CodigoAPA)
         res = SoapEnvelop_BuildCommon(sBody)
         Return res
     End Function
 
-    Private Function SoapEnvelop_BuilConsultaGuias(p As ConsultaGuiasInput) As String
+    Private Function SoapEnvelop_BuildConsultaGuias(p As ConsultaGuiasInput) As String
         Dim res As String = String.Empty
         Dim sBody As String = String.Empty
         p.Interveniente = IIf(IsNothing(p.Interveniente), "", p.Interveniente)
@@ -839,9 +839,9 @@ Public Class Egar
             If Not IsNothing(p.PendentesAutorizacao) Then pendsinc = String.Format("<pendentesAutorizacao>{0}</pendentesAutorizacao>", p.PendentesAutorizacao.ToString.ToLower)
         End If
         If p.DataEstado <> "" Then
-            sBody = String.Format(sBody, MileriaTesteToken, p.NifInterveniente, p.CodigoEstado, p.Interveniente, p.PaginaPesquisar, p.DataEstado, pendsinc)
+            sBody = String.Format(sBody, MileriaTokenCertificacao, p.NifInterveniente, p.CodigoEstado, p.Interveniente, p.PaginaPesquisar, p.DataEstado, pendsinc)
         Else
-            sBody = String.Format(sBody, MileriaTesteToken, p.NifInterveniente, p.CodigoEstado, p.Interveniente, p.PaginaPesquisar, pendsinc)
+            sBody = String.Format(sBody, MileriaTokenCertificacao, p.NifInterveniente, p.CodigoEstado, p.Interveniente, p.PaginaPesquisar, pendsinc)
         End If
         If p.CodigoEstado = "" Then
             sBody = sBody.Replace("<codigoEstado></codigoEstado>", "")
@@ -851,7 +851,7 @@ Public Class Egar
 
     End Function
 
-    Private Function SoapEnvelop_BuilEmitirGuia(p As EmitirGuiaInput) As String
+    Private Function SoapEnvelop_BuildEmitirGuia(p As EmitirGuiaInput) As String
         Dim res As String = String.Empty
         Dim sBody As String = String.Empty
 
@@ -859,7 +859,7 @@ Public Class Egar
         Dim sDestinatario As String = String.Empty
         Dim sTransportador As String = String.Empty
         Dim sResiduos As String = String.Empty
-        Dim sMateriaPeligosa As String = String.Empty
+        Dim sMateriasPerigosas As String = String.Empty
 
         Dim rdr As RemetenteInput
         rdr = p.Guia.Remetente
@@ -959,7 +959,7 @@ Public Class Egar
                 .ObservacoesDois = IIf(IsNothing(.ObservacoesDois), "", .ObservacoesDois)
                 .Volumes = IIf(IsNothing(.Volumes), "", .Volumes)
 
-                sMateriaPeligosa = "<transporteMateriasPerigosas> " &
+                sMateriasPerigosas = "<transporteMateriasPerigosas> " &
             "   <numeroOnu>{0}</numeroOnu> " &
             "   <grupoEmbalagem>{1}</grupoEmbalagem> " &
             "   <observacoesUm>{2}</observacoesUm> " &
@@ -967,7 +967,7 @@ Public Class Egar
             "   <volumes>{4}</volumes> " &
             "</transporteMateriasPerigosas> "
 
-                sMateriaPeligosa = String.Format(sMateriaPeligosa, rdrM.NumeroOnu, rdrM.GrupoEmbalagem, SecurityElement.Escape(rdrM.ObservacoesUm), SecurityElement.Escape(rdrM.ObservacoesDois), rdrM.Volumes)
+                sMateriasPerigosas = String.Format(sMateriasPerigosas, rdrM.NumeroOnu, rdrM.GrupoEmbalagem, SecurityElement.Escape(rdrM.ObservacoesUm), SecurityElement.Escape(rdrM.ObservacoesDois), rdrM.Volumes)
             End If
         End With
         rdrM = Nothing
@@ -992,13 +992,13 @@ Public Class Egar
         sBody &= "           </v2:emitirGuia>"
         sBody &= "       </soapenv:Body>"
         With p
-            sBody = String.Format(sBody, MileriaTesteToken, .NifInterveniente, sRemetente, sDestinatario, sTransportador, sResiduos, sMateriaPeligosa, p.Guia.TipoProdutor, p.TipoInterveniente)
+            sBody = String.Format(sBody, MileriaTokenCertificacao, .NifInterveniente, sRemetente, sDestinatario, sTransportador, sResiduos, sMateriasPerigosas, p.Guia.TipoProdutor, p.TipoInterveniente)
         End With
         res = SoapEnvelop_BuildCommon(sBody)
         Return res
     End Function
 
-    Private Function SoapEnvelop_BuilCorrigirGuia(p As CorrigirGuiaInput) As String
+    Private Function SoapEnvelop_BuildCorrigirGuia(p As CorrigirGuiaInput) As String
         Dim res As String = String.Empty
         Dim sBody As String = String.Empty
         p.NifInterveniente = IIf(IsNothing(p.NifInterveniente), "", p.NifInterveniente)
@@ -1035,13 +1035,13 @@ Public Class Egar
             qtd = .DadosCorrigidos.Quantidade.ToString
             qtd = qtd.Replace(",", ".")
 
-            sBody = String.Format(sBody, MileriaTesteToken, .NifInterveniente, .IdGuia.NumeroGuia, .IdGuia.CodigoVerificacao, .DadosCorrigidos.CodigoResiduoLer, .DadosCorrigidos.CodigoOperacao, qtd, .DadosCorrigidos.CodigoGrupo, .DadosCorrigidos.NumPgl, SecurityElement.Escape(.DadosCorrigidos.ComentarioDestinatario), .DataHoraFimTransporte)
+            sBody = String.Format(sBody, MileriaTokenCertificacao, .NifInterveniente, .IdGuia.NumeroGuia, .IdGuia.CodigoVerificacao, .DadosCorrigidos.CodigoResiduoLer, .DadosCorrigidos.CodigoOperacao, qtd, .DadosCorrigidos.CodigoGrupo, .DadosCorrigidos.NumPgl, SecurityElement.Escape(.DadosCorrigidos.ComentarioDestinatario), .DataHoraFimTransporte)
         End With
         res = SoapEnvelop_BuildCommon(sBody)
         Return res
     End Function
 
-    Private Function SoapEnvelop_BuilAceitarGuia(p As AceitarGuiaInput) As String
+    Private Function SoapEnvelop_BuildAceitarGuia(p As AceitarGuiaInput) As String
         Dim res As String = String.Empty
         Dim sBody As String = String.Empty
         p.NifInterveniente = IIf(IsNothing(p.NifInterveniente), "", p.NifInterveniente)
@@ -1063,13 +1063,13 @@ Public Class Egar
         sBody &= "           </v2:aceitarGuia>"
         sBody &= "       </soapenv:Body>"
         With p
-            sBody = String.Format(sBody, MileriaTesteToken, .NifInterveniente, .IdGuia.NumeroGuia, .IdGuia.CodigoVerificacao, p.DataHoraFimTransporte)
+            sBody = String.Format(sBody, MileriaTokenCertificacao, .NifInterveniente, .IdGuia.NumeroGuia, .IdGuia.CodigoVerificacao, p.DataHoraFimTransporte)
         End With
         res = SoapEnvelop_BuildCommon(sBody)
         Return res
     End Function
 
-    Private Function SoapEnvelop_BuilAnularGuia(p As AnularGuiaInput) As String
+    Private Function SoapEnvelop_BuildAnularGuia(p As AnularGuiaInput) As String
         Dim res As String = String.Empty
         Dim sBody As String = String.Empty
         p.NifInterveniente = IIf(IsNothing(p.NifInterveniente), "", p.NifInterveniente)
@@ -1091,13 +1091,13 @@ Public Class Egar
         sBody &= "           </v2:anularGuia>"
         sBody &= "       </soapenv:Body>"
         With p
-            sBody = String.Format(sBody, MileriaTesteToken, .NifInterveniente, .IdGuia.NumeroGuia, .IdGuia.CodigoVerificacao, SecurityElement.Escape(p.Observacoes))
+            sBody = String.Format(sBody, MileriaTokenCertificacao, .NifInterveniente, .IdGuia.NumeroGuia, .IdGuia.CodigoVerificacao, SecurityElement.Escape(p.Observacoes))
         End With
         res = SoapEnvelop_BuildCommon(sBody)
         Return res
     End Function
 
-    Private Function SoapEnvelop_BuilAutorizarGuia(p As AutorizarGuiaInput) As String
+    Private Function SoapEnvelop_BuildAutorizarGuia(p As AutorizarGuiaInput) As String
         Dim res As String = String.Empty
         Dim sBody As String = String.Empty
         p.NifInterveniente = IIf(IsNothing(p.NifInterveniente), "", p.NifInterveniente)
@@ -1117,13 +1117,13 @@ Public Class Egar
         sBody &= "           </v2:autorizarGuia>"
         sBody &= "       </soapenv:Body>"
         With p
-            sBody = String.Format(sBody, MileriaTesteToken, .NifInterveniente, .IdGuia.NumeroGuia, .IdGuia.CodigoVerificacao)
+            sBody = String.Format(sBody, MileriaTokenCertificacao, .NifInterveniente, .IdGuia.NumeroGuia, .IdGuia.CodigoVerificacao)
         End With
         res = SoapEnvelop_BuildCommon(sBody)
         Return res
     End Function
 
-    Private Function SoapEnvelop_BuilRejeitarGuia(p As RejeitarGuiaInput) As String
+    Private Function SoapEnvelop_BuildRejeitarGuia(p As RejeitarGuiaInput) As String
         Dim res As String = String.Empty
         Dim sBody As String = String.Empty
         p.NifInterveniente = IIf(IsNothing(p.NifInterveniente), "", p.NifInterveniente)
@@ -1144,13 +1144,13 @@ Public Class Egar
         sBody &= "           </v2:rejeitarGuia>"
         sBody &= "       </soapenv:Body>"
         With p
-            sBody = String.Format(sBody, MileriaTesteToken, .NifInterveniente, .IdGuia.NumeroGuia, .IdGuia.CodigoVerificacao, SecurityElement.Escape(.Comentariodestinatario))
+            sBody = String.Format(sBody, MileriaTokenCertificacao, .NifInterveniente, .IdGuia.NumeroGuia, .IdGuia.CodigoVerificacao, SecurityElement.Escape(.Comentariodestinatario))
         End With
         res = SoapEnvelop_BuildCommon(sBody)
         Return res
     End Function
 
-    Private Function SoapEnvelop_BuilConfirmarCorrecaoGuia(p As ConfirmarCorrecaoGuiaInput) As String
+    Private Function SoapEnvelop_BuildConfirmarCorrecaoGuia(p As ConfirmarCorrecaoGuiaInput) As String
         Dim res As String = String.Empty
         Dim sBody As String = String.Empty
         p.NifInterveniente = IIf(IsNothing(p.NifInterveniente), "", p.NifInterveniente)
@@ -1170,13 +1170,13 @@ Public Class Egar
         sBody &= "           </v2:confirmarCorrecaoGuia>"
         sBody &= "       </soapenv:Body>"
         With p
-            sBody = String.Format(sBody, MileriaTesteToken, .NifInterveniente, .IdGuia.NumeroGuia, .IdGuia.CodigoVerificacao)
+            sBody = String.Format(sBody, MileriaTokenCertificacao, .NifInterveniente, .IdGuia.NumeroGuia, .IdGuia.CodigoVerificacao)
         End With
         res = SoapEnvelop_BuildCommon(sBody)
         Return res
     End Function
 
-    Private Function SoapEnvelop_BuilNegarCorrecaoGuia(p As NegarCorrecaoGuiaInput) As String
+    Private Function SoapEnvelop_BuildNegarCorrecaoGuia(p As NegarCorrecaoGuiaInput) As String
         Dim res As String = String.Empty
         Dim sBody As String = String.Empty
         p.NifInterveniente = IIf(IsNothing(p.NifInterveniente), "", p.NifInterveniente)
@@ -1197,13 +1197,13 @@ Public Class Egar
         sBody &= "           </v2:negarCorrecaoGuia>"
         sBody &= "       </soapenv:Body>"
         With p
-            sBody = String.Format(sBody, MileriaTesteToken, .NifInterveniente, .IdGuia.NumeroGuia, .IdGuia.CodigoVerificacao, SecurityElement.Escape(.ComentarioRemetente))
+            sBody = String.Format(sBody, MileriaTokenCertificacao, .NifInterveniente, .IdGuia.NumeroGuia, .IdGuia.CodigoVerificacao, SecurityElement.Escape(.ComentarioRemetente))
         End With
         res = SoapEnvelop_BuildCommon(sBody)
         Return res
     End Function
 
-    Private Function SoapEnvelop_BuilConsultaDetalheGuia(p As ConsultaGuiaDetalheInput) As String
+    Private Function SoapEnvelop_BuildConsultaDetalheGuia(p As ConsultaGuiaDetalheInput) As String
         Dim res As String = String.Empty
         Dim sBody As String = String.Empty
         p.IdGuia.NumeroGuia = IIf(IsNothing(p.IdGuia.NumeroGuia), "", p.IdGuia.NumeroGuia)
@@ -1220,12 +1220,12 @@ Public Class Egar
         sBody &= "                      </arg0>"
         sBody &= "           </v2:consultarGuiaDetalhe>"
         sBody &= "       </soapenv:Body>"
-        sBody = String.Format(sBody, MileriaTesteToken, p.IdGuia.NumeroGuia, p.IdGuia.CodigoVerificacao)
+        sBody = String.Format(sBody, MileriaTokenCertificacao, p.IdGuia.NumeroGuia, p.IdGuia.CodigoVerificacao)
         res = SoapEnvelop_BuildCommon(sBody)
         Return res
     End Function
 
-    Private Function SoapEnvelop_BuilAssociarGuia(p As AssociarGuiaInput) As String
+    Private Function SoapEnvelop_BuildAssociarGuia(p As AssociarGuiaInput) As String
         Dim res As String = String.Empty
         Dim sBody As String = String.Empty
         p.NifInterveniente = IIf(IsNothing(p.NifInterveniente), "", p.NifInterveniente)
@@ -1247,13 +1247,13 @@ Public Class Egar
         sBody &= "           </v2:associarGuia>"
         sBody &= "       </soapenv:Body>"
         With p
-            sBody = String.Format(sBody, MileriaTesteToken, .NifInterveniente, .IdGuia.NumeroGuia, .IdGuia.CodigoVerificacao, p.NumeroGuiaAssociada)
+            sBody = String.Format(sBody, MileriaTokenCertificacao, .NifInterveniente, .IdGuia.NumeroGuia, .IdGuia.CodigoVerificacao, p.NumeroGuiaAssociada)
         End With
         res = SoapEnvelop_BuildCommon(sBody)
         Return res
     End Function
 
-    Private Function ExtraiResults_CommomResult(xmlresponse As XmlDocument) As Result
+    Private Function ExtraiResults_CommonResult(xmlresponse As XmlDocument) As Result
         'variáveis
         Dim res As Result = New Result(Result.EnumResultType.[error], String.Empty)
         'Código retorno
@@ -1289,7 +1289,7 @@ Public Class Egar
         Return res
     End Function
 
-    Private Function ExtraiResults_CommomGuia(nguia As XmlNode, bSincroniza As Boolean) As Guia
+    Private Function ExtraiResults_CommonGuia(nguia As XmlNode, bSincroniza As Boolean) As Guia
         Dim res As Guia = New Guia
         Dim nresult As XmlNode
         Dim svalor As String = String.Empty
@@ -1482,7 +1482,7 @@ Public Class Egar
         Dim nresult As XmlNode
         Dim lsNodes As XmlNodeList
         Dim estab As EstabelecimentoGuia
-        resfinal = ExtraiResults_CommomResult(xmlresponse)
+        resfinal = ExtraiResults_CommonResult(xmlresponse)
         res.ResTipo = resfinal.ResTipo
         res.ResErro = resfinal.ResErro
         res.ResMensagem = resfinal.ResMensagem
@@ -1532,7 +1532,7 @@ Public Class Egar
         Dim res As ConsultaDadosTransportadorResult = New ConsultaDadosTransportadorResult
         Dim resfinal As Result
         Dim nresult As XmlNode
-        resfinal = ExtraiResults_CommomResult(xmlresponse)
+        resfinal = ExtraiResults_CommonResult(xmlresponse)
         res.ResTipo = resfinal.ResTipo
         res.ResErro = resfinal.ResErro
         res.ResMensagem = resfinal.ResMensagem
@@ -1562,7 +1562,7 @@ Public Class Egar
         Dim lsNodes As XmlNodeList
         Dim localns As LocalRecolhaRetomaGuia
         Dim auxdouble As Double = 0
-        resfinal = ExtraiResults_CommomResult(xmlresponse)
+        resfinal = ExtraiResults_CommonResult(xmlresponse)
         res.ResTipo = resfinal.ResTipo
         res.ResErro = resfinal.ResErro
         res.ResMensagem = resfinal.ResMensagem
@@ -1621,7 +1621,7 @@ Public Class Egar
         Dim lsNodes As XmlNodeList
         Dim lsguia As Guia
         Dim auxdouble As Double = 0
-        resfinal = ExtraiResults_CommomResult(xmlresponse)
+        resfinal = ExtraiResults_CommonResult(xmlresponse)
         res.ResTipo = resfinal.ResTipo
         res.ResErro = resfinal.ResErro
         res.ResMensagem = resfinal.ResMensagem
@@ -1646,7 +1646,7 @@ Public Class Egar
             lsNodes = xmlresponse.SelectNodes("//return/guias")
             For Each nresult In lsNodes
                 lsguia = New Guia
-                lsguia = ExtraiResults_CommomGuia(nresult, True)
+                lsguia = ExtraiResults_CommonGuia(nresult, True)
                 res.Guias.Add(lsguia)
             Next
         End If
@@ -1657,13 +1657,13 @@ Public Class Egar
     Private Function ExtraiResults_EmitirGuia(xmlresponse As XmlDocument) As EmitirGuiaOutput
         Dim res As EmitirGuiaOutput = New EmitirGuiaOutput
         Dim resfinal As Result
-        resfinal = ExtraiResults_CommomResult(xmlresponse)
+        resfinal = ExtraiResults_CommonResult(xmlresponse)
         res.ResTipo = resfinal.ResTipo
         res.ResErro = resfinal.ResErro
         res.ResMensagem = resfinal.ResMensagem
         If resfinal.ResTipo = Result.EnumResultType.success Then
             Dim nresult As XmlNode = xmlresponse.SelectSingleNode("//return/guia")
-            res.Guia = ExtraiResults_CommomGuia(nresult, True)
+            res.Guia = ExtraiResults_CommonGuia(nresult, True)
         End If
         Return res
     End Function
@@ -1671,13 +1671,13 @@ Public Class Egar
     Private Function ExtraiResults_CorrigirGuia(xmlresponse As XmlDocument) As CorrigirGuiaOutput
         Dim res As CorrigirGuiaOutput = New CorrigirGuiaOutput
         Dim resfinal As Result
-        resfinal = ExtraiResults_CommomResult(xmlresponse)
+        resfinal = ExtraiResults_CommonResult(xmlresponse)
         res.ResTipo = resfinal.ResTipo
         res.ResErro = resfinal.ResErro
         res.ResMensagem = resfinal.ResMensagem
         If resfinal.ResTipo = Result.EnumResultType.success Then
             Dim nresult As XmlNode = xmlresponse.SelectSingleNode("//return/guia")
-            res.Guia = ExtraiResults_CommomGuia(nresult, True)
+            res.Guia = ExtraiResults_CommonGuia(nresult, True)
         End If
         Return res
     End Function
@@ -1685,13 +1685,13 @@ Public Class Egar
     Private Function ExtraiResults_AceitarGuia(xmlresponse As XmlDocument) As AceitarGuiaOutput
         Dim res As AceitarGuiaOutput = New AceitarGuiaOutput
         Dim resfinal As Result
-        resfinal = ExtraiResults_CommomResult(xmlresponse)
+        resfinal = ExtraiResults_CommonResult(xmlresponse)
         res.ResTipo = resfinal.ResTipo
         res.ResErro = resfinal.ResErro
         res.ResMensagem = resfinal.ResMensagem
         If resfinal.ResTipo = Result.EnumResultType.success Then
             Dim nresult As XmlNode = xmlresponse.SelectSingleNode("//return/guia")
-            res.Guia = ExtraiResults_CommomGuia(nresult, True)
+            res.Guia = ExtraiResults_CommonGuia(nresult, True)
         End If
         Return res
     End Function
@@ -1699,13 +1699,13 @@ Public Class Egar
     Private Function ExtraiResults_AnularGuia(xmlresponse As XmlDocument) As AnularGuiaOutput
         Dim res As AnularGuiaOutput = New AnularGuiaOutput
         Dim resfinal As Result
-        resfinal = ExtraiResults_CommomResult(xmlresponse)
+        resfinal = ExtraiResults_CommonResult(xmlresponse)
         res.ResTipo = resfinal.ResTipo
         res.ResErro = resfinal.ResErro
         res.ResMensagem = resfinal.ResMensagem
         If resfinal.ResTipo = Result.EnumResultType.success Then
             Dim nresult As XmlNode = xmlresponse.SelectSingleNode("//return/guia")
-            res.Guia = ExtraiResults_CommomGuia(nresult, True)
+            res.Guia = ExtraiResults_CommonGuia(nresult, True)
         End If
         Return res
     End Function
@@ -1713,13 +1713,13 @@ Public Class Egar
     Private Function ExtraiResults_AutorizarGuia(xmlresponse As XmlDocument) As AutorizarGuiaOutput
         Dim res As AutorizarGuiaOutput = New AutorizarGuiaOutput
         Dim resfinal As Result
-        resfinal = ExtraiResults_CommomResult(xmlresponse)
+        resfinal = ExtraiResults_CommonResult(xmlresponse)
         res.ResTipo = resfinal.ResTipo
         res.ResErro = resfinal.ResErro
         res.ResMensagem = resfinal.ResMensagem
         If resfinal.ResTipo = Result.EnumResultType.success Then
             Dim nresult As XmlNode = xmlresponse.SelectSingleNode("//return/guia")
-            res.Guia = ExtraiResults_CommomGuia(nresult, True)
+            res.Guia = ExtraiResults_CommonGuia(nresult, True)
         End If
         Return res
     End Function
@@ -1727,13 +1727,13 @@ Public Class Egar
     Private Function ExtraiResults_RejeitarGuia(xmlresponse As XmlDocument) As RejeitarGuiaOutput
         Dim res As RejeitarGuiaOutput = New RejeitarGuiaOutput
         Dim resfinal As Result
-        resfinal = ExtraiResults_CommomResult(xmlresponse)
+        resfinal = ExtraiResults_CommonResult(xmlresponse)
         res.ResTipo = resfinal.ResTipo
         res.ResErro = resfinal.ResErro
         res.ResMensagem = resfinal.ResMensagem
         If resfinal.ResTipo = Result.EnumResultType.success Then
             Dim nresult As XmlNode = xmlresponse.SelectSingleNode("//return/guia")
-            res.Guia = ExtraiResults_CommomGuia(nresult, True)
+            res.Guia = ExtraiResults_CommonGuia(nresult, True)
         End If
         Return res
     End Function
@@ -1741,13 +1741,13 @@ Public Class Egar
     Private Function ExtraiResults_ConfirmarCorrecaoGuia(xmlresponse As XmlDocument) As ConfirmarCorrecaoGuiaOutput
         Dim res As ConfirmarCorrecaoGuiaOutput = New ConfirmarCorrecaoGuiaOutput
         Dim resfinal As Result
-        resfinal = ExtraiResults_CommomResult(xmlresponse)
+        resfinal = ExtraiResults_CommonResult(xmlresponse)
         res.ResTipo = resfinal.ResTipo
         res.ResErro = resfinal.ResErro
         res.ResMensagem = resfinal.ResMensagem
         If resfinal.ResTipo = Result.EnumResultType.success Then
             Dim nresult As XmlNode = xmlresponse.SelectSingleNode("//return/guia")
-            res.Guia = ExtraiResults_CommomGuia(nresult, True)
+            res.Guia = ExtraiResults_CommonGuia(nresult, True)
         End If
         Return res
     End Function
@@ -1755,13 +1755,13 @@ Public Class Egar
     Private Function ExtraiResults_NegarCorrecaoGuia(xmlresponse As XmlDocument) As NegarCorrecaoGuiaOutput
         Dim res As NegarCorrecaoGuiaOutput = New NegarCorrecaoGuiaOutput
         Dim resfinal As Result
-        resfinal = ExtraiResults_CommomResult(xmlresponse)
+        resfinal = ExtraiResults_CommonResult(xmlresponse)
         res.ResTipo = resfinal.ResTipo
         res.ResErro = resfinal.ResErro
         res.ResMensagem = resfinal.ResMensagem
         If resfinal.ResTipo = Result.EnumResultType.success Then
             Dim nresult As XmlNode = xmlresponse.SelectSingleNode("//return/guia")
-            res.Guia = ExtraiResults_CommomGuia(nresult, True)
+            res.Guia = ExtraiResults_CommonGuia(nresult, True)
         End If
         Return res
     End Function
@@ -1769,13 +1769,13 @@ Public Class Egar
     Private Function ExtraiResults_ConsultaDetalheGuia(xmlresponse As XmlDocument) As ConsultaGuiaDetalheOutput
         Dim res As ConsultaGuiaDetalheOutput = New ConsultaGuiaDetalheOutput
         Dim resfinal As Result
-        resfinal = ExtraiResults_CommomResult(xmlresponse)
+        resfinal = ExtraiResults_CommonResult(xmlresponse)
         res.ResTipo = resfinal.ResTipo
         res.ResErro = resfinal.ResErro
         res.ResMensagem = resfinal.ResMensagem
         If resfinal.ResTipo = Result.EnumResultType.success Then
             Dim nresult As XmlNode = xmlresponse.SelectSingleNode("//return/guia")
-            res.Guia = ExtraiResults_CommomGuia(nresult, False)
+            res.Guia = ExtraiResults_CommonGuia(nresult, False)
         End If
         Return res
     End Function
@@ -1783,13 +1783,13 @@ Public Class Egar
     Private Function ExtraiResults_AssociarGuia(xmlresponse As XmlDocument) As AssociarGuiaOutput
         Dim res As AssociarGuiaOutput = New AssociarGuiaOutput
         Dim resfinal As Result
-        resfinal = ExtraiResults_CommomResult(xmlresponse)
+        resfinal = ExtraiResults_CommonResult(xmlresponse)
         res.ResTipo = resfinal.ResTipo
         res.ResErro = resfinal.ResErro
         res.ResMensagem = resfinal.ResMensagem
         If resfinal.ResTipo = Result.EnumResultType.success Then
             Dim nresult As XmlNode = xmlresponse.SelectSingleNode("//return/guia")
-            res.Guia = ExtraiResults_CommomGuia(nresult, True)
+            res.Guia = ExtraiResults_CommonGuia(nresult, True)
         End If
         Return res
     End Function
