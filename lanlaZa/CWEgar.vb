@@ -232,7 +232,7 @@ Friend Class CWEgar
         With pp
             CopyFromCWDadosCorrigidosToDadosCorrigidos(p.DadosCorrigidos, .DadosCorrigidos)
             .DataHoraFimTransporte = p.DataHoraFimTransporte
-            CopyFRomCWIdGuiaToIdGuia(p.IdGuia, .IdGuia)
+            CopyFromCWIdGuiaToIdGuia(p.IdGuia, .IdGuia)
             .NifInterveniente = p.NifInterveniente
         End With
         r = mEgar.CorrigirGuia(pp)
@@ -257,7 +257,7 @@ Friend Class CWEgar
         Dim resDt As New CWAceitarGuiaOutput
         With pp
             .DataHoraFimTransporte = p.DataHoraFimTransporte
-            CopyFRomCWIdGuiaToIdGuia(p.IdGuia, .IdGuia)
+            CopyFromCWIdGuiaToIdGuia(p.IdGuia, .IdGuia)
             .NifInterveniente = p.NifInterveniente
         End With
         r = mEgar.AceitarGuia(pp)
@@ -279,7 +279,7 @@ Friend Class CWEgar
         Dim resDt As New CWAnularGuiaOutput
         With pp
             .Observacoes = p.Observacoes
-            CopyFRomCWIdGuiaToIdGuia(p.IdGuia, .IdGuia)
+            CopyFromCWIdGuiaToIdGuia(p.IdGuia, .IdGuia)
             .NifInterveniente = p.NifInterveniente
         End With
         r = mEgar.AnularGuia(pp)
@@ -300,7 +300,7 @@ Friend Class CWEgar
         Dim r As lanvoTix.AutorizarGuiaOutput
         Dim resDt As New CWAutorizarGuiaOutput
         With pp
-            CopyFRomCWIdGuiaToIdGuia(p.IdGuia, .IdGuia)
+            CopyFromCWIdGuiaToIdGuia(p.IdGuia, .IdGuia)
             .NifInterveniente = p.NifInterveniente
         End With
         r = mEgar.AutorizarGuia(pp)
@@ -322,7 +322,7 @@ Friend Class CWEgar
         Dim r As lanvoTix.RejeitarGuiaOutput
         Dim resDt As New CWRejeitarGuiaOutput
         With pp
-            CopyFRomCWIdGuiaToIdGuia(p.IdGuia, .IdGuia)
+            CopyFromCWIdGuiaToIdGuia(p.IdGuia, .IdGuia)
             .NifInterveniente = p.NifInterveniente
             .Comentariodestinatario = p.Comentariodestinatario
         End With
@@ -346,7 +346,7 @@ Friend Class CWEgar
         Dim r As lanvoTix.ConfirmarCorrecaoGuiaOutput
         Dim resDt As New CWConfirmarCorrecaoGuiaOutput
         With pp
-            CopyFRomCWIdGuiaToIdGuia(p.IdGuia, .IdGuia)
+            CopyFromCWIdGuiaToIdGuia(p.IdGuia, .IdGuia)
             .NifInterveniente = p.NifInterveniente
         End With
         r = mEgar.ConfirmarCorrecaoGuia(pp)
@@ -367,7 +367,7 @@ Friend Class CWEgar
         Dim r As lanvoTix.NegarCorrecaoGuiaOutput
         Dim resDt As New CWNegarCorrecaoGuiaOutput
         With pp
-            CopyFRomCWIdGuiaToIdGuia(p.IdGuia, .IdGuia)
+            CopyFromCWIdGuiaToIdGuia(p.IdGuia, .IdGuia)
             .NifInterveniente = p.NifInterveniente
             .ComentarioRemetente = p.ComentarioRemetente
         End With
@@ -390,7 +390,7 @@ Friend Class CWEgar
         Dim r As lanvoTix.ConsultaGuiaDetalheOutput
         Dim resDt As New CWConsultaGuiaDetalheOutput
         With pp
-            CopyFRomCWIdGuiaToIdGuia(p.IdGuia, .IdGuia)
+            CopyFromCWIdGuiaToIdGuia(p.IdGuia, .IdGuia)
         End With
         r = mEgar.ConsultaDetalheGuia(pp)
         resDt.ResErro = r.ResErro
@@ -411,7 +411,7 @@ Friend Class CWEgar
         Dim r As lanvoTix.AssociarGuiaOutput
         Dim resDt As New CWAssociarGuiaOutput
         With pp
-            CopyFRomCWIdGuiaToIdGuia(p.IdGuia, .IdGuia)
+            CopyFromCWIdGuiaToIdGuia(p.IdGuia, .IdGuia)
             .NifInterveniente = p.NifInterveniente
             .NumeroGuiaAssociada = p.NumeroGuiaAssociada
         End With
@@ -435,11 +435,11 @@ Friend Class CWEgar
         gd.NumeroGuia = g.NumeroGuia
         gd.CodigoGuia = g.CodigoGuia
         gd.Url = g.Url
-        CopyFromRemetenteToCWREmetente(g.Remetente, gd.Remetente)
+        CopyFromRemetenteToCWRemetente(g.Remetente, gd.Remetente)
         CopyFromDestinatarioToCWDestinatario(g.Destinatario, gd.Destinatario)
         CopyFromTransportadoresToCWTransportadores(g.Transportadores, gd.Transportadores)
         CopyFromResiduoTransToCWResiduoTrans(g.ResiduoTransportado, gd.ResiduoTransportado)
-        CopyFromResiduoCorrigToCWResiduoResiduoCorrig(g.ResiduoTransportadoCorrigido, gd.ResiduoTransportadoCorrigido)
+        CopyFromResiduoCorrigToCWResiduoCorrig(g.ResiduoTransportadoCorrigido, gd.ResiduoTransportadoCorrigido)
         CopyFromMateriasPerigToCWMateriasPerig(g.TransporteMateriasPerigosas, gd.TransporteMateriasPerigosas)
         gd.TipoProdutor = g.TipoProdutor
         gd.CodigoEstado = g.CodigoEstado
@@ -459,7 +459,7 @@ Friend Class CWEgar
     ''' Estabelecimento and LocalRecolhaRetoma are filled into rd's existing sub-objects, so both
     ''' must be non-Nothing on r and rd.
     ''' </summary>
-    Private Sub CopyFromRemetenteToCWREmetente(r As lanvoTix.Remetente, rd As CWRemetente)
+    Private Sub CopyFromRemetenteToCWRemetente(r As lanvoTix.Remetente, rd As CWRemetente)
         rd.CodigoPostal = r.CodigoPostal
         rd.Localidade = r.Localidade
         rd.Morada = r.Morada
@@ -537,7 +537,7 @@ Friend Class CWEgar
     ''' Source and target names differ for the corrected fields (for example
     ''' CodigoOperacaoCorrigido). The three description fields keep their plain names.
     ''' </summary>
-    Private Sub CopyFromResiduoCorrigToCWResiduoResiduoCorrig(r As lanvoTix.ResiduoCorrigido, rd As CWResiduoCorrigido)
+    Private Sub CopyFromResiduoCorrigToCWResiduoCorrig(r As lanvoTix.ResiduoCorrigido, rd As CWResiduoCorrigido)
         rd.CodigoOperacaoCorrigido = r.CodigoOperacaoCorrigido
         rd.CodigoGrupoCorrigido = r.CodigoGrupoCorrigido
         rd.CodigoResiduoLerCorrigido = r.CodigoResiduoLerCorrigido
@@ -571,9 +571,9 @@ Friend Class CWEgar
     ''' reads from and writes into them directly.
     ''' </summary>
     Private Sub CopyFromCWGuiaToGuia(g As CWGuiaInput, gd As lanvoTix.GuiaInput)
-        CopyFromCWDestinatarioTODestinatario(g.Destinatario, gd.Destinatario)
-        CopyFromCWRemetenteTORemetente(g.Remetente, gd.Remetente)
-        CopyFromCWResiduoTransTOResiduoTrans(g.ResiduoTransportado, gd.ResiduoTransportado)
+        CopyFromCWDestinatarioToDestinatario(g.Destinatario, gd.Destinatario)
+        CopyFromCWRemetenteToRemetente(g.Remetente, gd.Remetente)
+        CopyFromCWResiduoTransToResiduoTrans(g.ResiduoTransportado, gd.ResiduoTransportado)
         gd.TipoProdutor = g.TipoProdutor
         CopyFromCWTransportadoresToTransportadores(g.Transportadores, gd.Transportadores)
         CopyFromCWMateriasPerigToMateriasPerig(g.TransporteMateriasPerigosas, gd.TransporteMateriasPerigosas)
@@ -583,12 +583,12 @@ Friend Class CWEgar
     ''' Only CodigoApa and Nif are sent for the recipient. Name and address come back on the
     ''' returned guide.
     ''' </summary>
-    Private Sub CopyFromCWDestinatarioTODestinatario(d As CWDestinatarioGuiaInput, dd As lanvoTix.DestinatarioGuiaInput)
+    Private Sub CopyFromCWDestinatarioToDestinatario(d As CWDestinatarioGuiaInput, dd As lanvoTix.DestinatarioGuiaInput)
         dd.CodigoApa = d.CodigoApa
         dd.Nif = d.Nif
     End Sub
 
-    Private Sub CopyFromCWRemetenteTORemetente(r As CWRemetenteInput, rd As lanvoTix.RemetenteInput)
+    Private Sub CopyFromCWRemetenteToRemetente(r As CWRemetenteInput, rd As lanvoTix.RemetenteInput)
         rd.CodigoApaEstabelecimento = r.CodigoApaEstabelecimento
         rd.CodigoLocal = r.CodigoLocal
         rd.CodigoPostal = r.CodigoPostal
@@ -602,7 +602,7 @@ Friend Class CWEgar
     ''' Only codes, designation, quantity, NumPgl and Matricula are sent. The group, operation and
     ''' residue descriptions exist only on the returned Residuo.
     ''' </summary>
-    Private Sub CopyFromCWResiduoTransTOResiduoTrans(r As CWResiduoInput, rd As lanvoTix.ResiduoInput)
+    Private Sub CopyFromCWResiduoTransToResiduoTrans(r As CWResiduoInput, rd As lanvoTix.ResiduoInput)
         rd.CodigoGrupo = r.CodigoGrupo
         rd.CodigoOperacao = r.CodigoOperacao
         rd.CodigoResiduoLer = r.CodigoResiduoLer
@@ -649,7 +649,7 @@ Friend Class CWEgar
     ''' A guide is addressed by both NumeroGuia and CodigoVerificacao. Every operation on an
     ''' existing guide goes through this copy.
     ''' </summary>
-    Private Sub CopyFRomCWIdGuiaToIdGuia(i As CWIdentificadorGuia, id As lanvoTix.IdentificadorGuia)
+    Private Sub CopyFromCWIdGuiaToIdGuia(i As CWIdentificadorGuia, id As lanvoTix.IdentificadorGuia)
         id.CodigoVerificacao = i.CodigoVerificacao
         id.NumeroGuia = i.NumeroGuia
     End Sub
