@@ -11,7 +11,7 @@ Friend Class CWEgar
     ''' </summary>
     Friend Function Configuracao(t As String, u As String, p As String, BDServer As String, BDBaseDados As String, BDUser As String, BDPassword As String, Nif As String, folderspfds As String, seriepdfs As String) As CWResult
         Dim resp As New CWResult
-        Dim r As New lanvoTix.Result
+        Dim r As lanvoTix.Result
         r = mEgar.Configuracao(t, u, p, BDServer, BDBaseDados, BDUser, BDPassword, Nif, folderspfds, seriepdfs)
         resp.ResErro = r.ResErro
         resp.ResTipo = r.ResTipo

@@ -31,147 +31,81 @@ Public Class ComWrapEgar
     End Sub
 
     Public Function Configuracao(t As String, u As String, p As String, BDServer As String, BDBaseDados As String, BDUser As String, BDPassword As String, Nif As String, folderspfds As String, seriepdfs As String) As CWResult
-        Dim r = New CWResult
-
-        r = mEg.Configuracao(t, u, p, BDServer, BDBaseDados, BDUser, BDPassword, Nif, folderspfds, seriepdfs)
-        Return r
+        Return mEg.Configuracao(t, u, p, BDServer, BDBaseDados, BDUser, BDPassword, Nif, folderspfds, seriepdfs)
     End Function
 
     Public Function Sincronizar() As CWResult
-        Dim r = New CWResult
-
-        r = mEg.Sincronizar()
-        Return r
+        Return mEg.Sincronizar()
     End Function
 
     Public Function ConsultaEstabelecimentos(p As CWConsEstabsInput) As CWConsEstabsResult
-
-        Dim r = mEg.ConsultaEstabelecimentos(p)
-
-        ConsultaEstabelecimentos = r
-
+        Return mEg.ConsultaEstabelecimentos(p)
     End Function
 
     Public Function ConsultaDadosTransportador(p As CWConsultaDadosTransportadorInput) As CWConsultaDadosTransportadorResult
-
-        Dim r = mEg.ConsultaDadosTransportador(p)
-
-        ConsultaDadosTransportador = r
-
+        Return mEg.ConsultaDadosTransportador(p)
     End Function
 
     Public Function ConsultaLocaisRecolha(p As CWConsultaLocaisRecolhaInput) As CWConsultaLocaisRecolhaResult
-
-        Dim r = mEg.ConsultaLocaisRecolha(p)
-
-        ConsultaLocaisRecolha = r
-
+        Return mEg.ConsultaLocaisRecolha(p)
     End Function
 
     Public Function ConsultaGuias(p As CWConsultaGuiasInput) As CWConsultaGuiasOutput
-
-        Dim r = mEg.ConsultaGuias(p)
-
-        ConsultaGuias = r
-
+        Return mEg.ConsultaGuias(p)
     End Function
 
     ''' <summary>
     ''' This takes the extended input type but returns the same output type as ConsultaGuias.
     ''' </summary>
     Public Function ConsultaGuiasSync(p As CWConsultaGuiasInputEx) As CWConsultaGuiasOutput
-
-        Dim r = mEg.ConsultaGuiasSync(p)
-
-        ConsultaGuiasSync = r
-
+        Return mEg.ConsultaGuiasSync(p)
     End Function
 
     Public Function EmitirGuia(p As CWEmitirGuiaInput) As CWEmitirGuiaOutput
-
-        Dim r = mEg.EmitirGuia(p)
-
-        EmitirGuia = r
-
+        Return mEg.EmitirGuia(p)
     End Function
 
 
     Public Function CorrigirGuia(p As CWCorrigirGuiaInput) As CWCorrigirGuiaOutput
-
-        Dim r = mEg.CorrigirGuia(p)
-
-        Return r
-
+        Return mEg.CorrigirGuia(p)
     End Function
 
 
     Public Function AceitarGuia(p As CWAceitarGuiaInput) As CWAceitarGuiaOutput
-
-        Dim r = mEg.AceitarGuia(p)
-
-        Return r
-
+        Return mEg.AceitarGuia(p)
     End Function
 
 
     Public Function AnularGuia(p As CWAnularGuiaInput) As CWAnularGuiaOutput
-
-        Dim r = mEg.AnularGuia(p)
-
-        Return r
-
+        Return mEg.AnularGuia(p)
     End Function
 
 
     Public Function AutorizarGuia(p As CWAutorizarGuiaInput) As CWAutorizarGuiaOutput
-
-        Dim r = mEg.AutorizarGuia(p)
-
-        Return r
-
+        Return mEg.AutorizarGuia(p)
     End Function
 
 
     Public Function RejeitarGuia(p As CWRejeitarGuiaInput) As CWRejeitarGuiaOutput
-
-        Dim r = mEg.RejeitarGuia(p)
-
-        Return r
-
+        Return mEg.RejeitarGuia(p)
     End Function
 
     Public Function ConfirmarCorrecaoGuia(p As CWConfirmarCorrecaoGuiaInput) As CWConfirmarCorrecaoGuiaOutput
-
-        Dim r = mEg.ConfirmarCorrecaoGuia(p)
-
-        Return r
-
+        Return mEg.ConfirmarCorrecaoGuia(p)
     End Function
 
 
     Public Function NegarCorrecaoGuia(p As CWNegarCorrecaoGuiaInput) As CWNegarCorrecaoGuiaOutput
-
-        Dim r = mEg.NegarCorrecaoGuia(p)
-
-        Return r
-
+        Return mEg.NegarCorrecaoGuia(p)
     End Function
 
     Public Function ConsultarDetalheGuia(p As CWConsultaGuiaDetalheInput) As CWConsultaGuiaDetalheOutput
-
-        Dim r = mEg.ConsultarDetalheGuia(p)
-
-        Return r
-
+        Return mEg.ConsultarDetalheGuia(p)
     End Function
 
 
     Public Function AssociarGuia(p As CWAssociarGuiaInput) As CWAssociarGuiaOutput
-
-        Dim r = mEg.AssociarGuia(p)
-
-        Return r
-
+        Return mEg.AssociarGuia(p)
     End Function
 
 End Class
