@@ -14,7 +14,7 @@ Public Class Egar
     Private SyncEg As SyncEgar
 
     Public Function Configuracao(t As String, u As String, p As String, BDServer As String, BDBaseDados As String, BDUser As String, BDPassword As String, Nif As String, folderspfds As String, seriepdfs As String) As Result
-        Dim res As Result = New Result
+        Dim res As Result
         MileriaTokenCertificacao = Desencripta(t)
         MileriaUserId = Desencripta(u)
         MileriaPassword = Desencripta(p)
@@ -25,9 +25,7 @@ Public Class Egar
     End Function
 
     Public Function Sincronizar() As Result
-        Dim res As Result = New Result
-        res = SyncEg.Sincronizar(Me)
-        Return res
+        Return SyncEg.Sincronizar(Me)
     End Function
 
     Public Function ConsultaEstabelecimentos(p As ConsultaEstabelecimentosInput) As ConsultaEstabelecimentosResult
@@ -186,8 +184,7 @@ Public Class Egar
                 Dim xnodes As XmlNodeList = xmlresponse.SelectNodes("//Guia")
 
                 For Each ncguia As XmlNode In xnodes
-                    Dim g As Guia = New Guia
-                    g = ExtraiResults_CommonGuia(ncguia, False)
+                    Dim g As Guia = ExtraiResults_CommonGuia(ncguia, False)
 
                     g.PdfOk = IIf(pdfOK = 0, False, True)
                     Select Case p.Interveniente.ToUpper
@@ -735,7 +732,6 @@ Public Class Egar
 
     Private Function SoapEnvelop_BuildCommon(sBody As String) As String
         Dim res As String = String.Empty
-        res = ""
         res &= "<soapenv:Envelope xmlns:soapenv=""http://schemas.xmlsoap.org/soap/envelope/"" xmlns:v2=""http://pt.apa.guiaacompanhamento/v2"">"
         res &= "   <soapenv:Header>"
         res &= "      <wsse:Security soapenv:mustUnderstand=""1"" xmlns:wsse=""http://docs.oasis-open.org/wss/2004/01/oasis-200401-wss-wssecurity-secext-1.0.xsd"" xmlns:wsu=""http://docs.oasis-open.org/wss/2004/01/oasis-200401-wss-wssecurity-utility-1.0.xsd"">"
@@ -752,7 +748,6 @@ Public Class Egar
     End Function
 
     Private Function SoapEnvelop_BuildConsultaEstabelecimentos(p As ConsultaEstabelecimentosInput) As String
-        Dim res As String = String.Empty
         Dim sBody As String = String.Empty
         p.CodigoApa = IIf(IsNothing(p.CodigoApa), "", p.CodigoApa)
         sBody &= "       <soapenv:Body>"
@@ -767,12 +762,10 @@ Public Class Egar
         sBody &= "           </v2:consultaEstabelecimentos>"
         sBody &= "       </soapenv:Body>"
         sBody = String.Format(sBody, MileriaTokenCertificacao, p.NifInterveniente, p.CodigoApa)
-        res = SoapEnvelop_BuildCommon(sBody)
-        Return res
+        Return SoapEnvelop_BuildCommon(sBody)
     End Function
 
     Private Function SoapEnvelop_BuildConsultaDadosTransportador(p As ConsultaDadosTransportadorInput) As String
-        Dim res As String = String.Empty
         Dim sBody As String = String.Empty
         sBody &= "       <soapenv:Body>"
         sBody &= "           <v2:consultaDadosTransportador>"
@@ -784,12 +777,10 @@ Public Class Egar
         sBody &= "           </v2:consultaDadosTransportador>"
         sBody &= "       </soapenv:Body>"
         sBody = String.Format(sBody, MileriaTokenCertificacao, p.Nif)
-        res = SoapEnvelop_BuildCommon(sBody)
-        Return res
+        Return SoapEnvelop_BuildCommon(sBody)
     End Function
 
     Private Function SoapEnvelop_BuildConsultaLocaisRecolhaRetoma(p As ConsultaLocaisRecolhaInput) As String
-        Dim res As String = String.Empty
         Dim sBody As String = String.Empty
         p.CodigoAPA = IIf(IsNothing(p.CodigoAPA), "", p.CodigoAPA)
         p.CodigoInterno = IIf(IsNothing(p.CodigoInterno), "", p.CodigoInterno)
@@ -805,12 +796,10 @@ Public Class Egar
         sBody &= "           </v2:consultaLocaisRecolhaRetoma>"
         sBody &= "       </soapenv:Body>"
         sBody = String.Format(sBody, MileriaTokenCertificacao, p.Nif, p.CodigoInterno, p.CodigoAPA)
-        res = SoapEnvelop_BuildCommon(sBody)
-        Return res
+        Return SoapEnvelop_BuildCommon(sBody)
     End Function
 
     Private Function SoapEnvelop_BuildConsultaGuias(p As ConsultaGuiasInput) As String
-        Dim res As String = String.Empty
         Dim sBody As String = String.Empty
         p.Interveniente = IIf(IsNothing(p.Interveniente), "", p.Interveniente)
         p.PaginaPesquisar = IIf(IsNothing(p.PaginaPesquisar), "1", p.PaginaPesquisar)
@@ -846,13 +835,11 @@ Public Class Egar
         If p.CodigoEstado = "" Then
             sBody = sBody.Replace("<codigoEstado></codigoEstado>", "")
         End If
-        res = SoapEnvelop_BuildCommon(sBody)
-        Return res
+        Return SoapEnvelop_BuildCommon(sBody)
 
     End Function
 
     Private Function SoapEnvelop_BuildEmitirGuia(p As EmitirGuiaInput) As String
-        Dim res As String = String.Empty
         Dim sBody As String = String.Empty
 
         Dim sRemetente As String = String.Empty
@@ -994,12 +981,10 @@ Public Class Egar
         With p
             sBody = String.Format(sBody, MileriaTokenCertificacao, .NifInterveniente, sRemetente, sDestinatario, sTransportador, sResiduos, sMateriasPerigosas, p.Guia.TipoProdutor, p.TipoInterveniente)
         End With
-        res = SoapEnvelop_BuildCommon(sBody)
-        Return res
+        Return SoapEnvelop_BuildCommon(sBody)
     End Function
 
     Private Function SoapEnvelop_BuildCorrigirGuia(p As CorrigirGuiaInput) As String
-        Dim res As String = String.Empty
         Dim sBody As String = String.Empty
         p.NifInterveniente = IIf(IsNothing(p.NifInterveniente), "", p.NifInterveniente)
         p.IdGuia.NumeroGuia = IIf(IsNothing(p.IdGuia.NumeroGuia), "", p.IdGuia.NumeroGuia)
@@ -1037,12 +1022,10 @@ Public Class Egar
 
             sBody = String.Format(sBody, MileriaTokenCertificacao, .NifInterveniente, .IdGuia.NumeroGuia, .IdGuia.CodigoVerificacao, .DadosCorrigidos.CodigoResiduoLer, .DadosCorrigidos.CodigoOperacao, qtd, .DadosCorrigidos.CodigoGrupo, .DadosCorrigidos.NumPgl, SecurityElement.Escape(.DadosCorrigidos.ComentarioDestinatario), .DataHoraFimTransporte)
         End With
-        res = SoapEnvelop_BuildCommon(sBody)
-        Return res
+        Return SoapEnvelop_BuildCommon(sBody)
     End Function
 
     Private Function SoapEnvelop_BuildAceitarGuia(p As AceitarGuiaInput) As String
-        Dim res As String = String.Empty
         Dim sBody As String = String.Empty
         p.NifInterveniente = IIf(IsNothing(p.NifInterveniente), "", p.NifInterveniente)
         p.IdGuia.NumeroGuia = IIf(IsNothing(p.IdGuia.NumeroGuia), "", p.IdGuia.NumeroGuia)
@@ -1065,12 +1048,10 @@ Public Class Egar
         With p
             sBody = String.Format(sBody, MileriaTokenCertificacao, .NifInterveniente, .IdGuia.NumeroGuia, .IdGuia.CodigoVerificacao, p.DataHoraFimTransporte)
         End With
-        res = SoapEnvelop_BuildCommon(sBody)
-        Return res
+        Return SoapEnvelop_BuildCommon(sBody)
     End Function
 
     Private Function SoapEnvelop_BuildAnularGuia(p As AnularGuiaInput) As String
-        Dim res As String = String.Empty
         Dim sBody As String = String.Empty
         p.NifInterveniente = IIf(IsNothing(p.NifInterveniente), "", p.NifInterveniente)
         p.IdGuia.NumeroGuia = IIf(IsNothing(p.IdGuia.NumeroGuia), "", p.IdGuia.NumeroGuia)
@@ -1093,12 +1074,10 @@ Public Class Egar
         With p
             sBody = String.Format(sBody, MileriaTokenCertificacao, .NifInterveniente, .IdGuia.NumeroGuia, .IdGuia.CodigoVerificacao, SecurityElement.Escape(p.Observacoes))
         End With
-        res = SoapEnvelop_BuildCommon(sBody)
-        Return res
+        Return SoapEnvelop_BuildCommon(sBody)
     End Function
 
     Private Function SoapEnvelop_BuildAutorizarGuia(p As AutorizarGuiaInput) As String
-        Dim res As String = String.Empty
         Dim sBody As String = String.Empty
         p.NifInterveniente = IIf(IsNothing(p.NifInterveniente), "", p.NifInterveniente)
         p.IdGuia.NumeroGuia = IIf(IsNothing(p.IdGuia.NumeroGuia), "", p.IdGuia.NumeroGuia)
@@ -1119,12 +1098,10 @@ Public Class Egar
         With p
             sBody = String.Format(sBody, MileriaTokenCertificacao, .NifInterveniente, .IdGuia.NumeroGuia, .IdGuia.CodigoVerificacao)
         End With
-        res = SoapEnvelop_BuildCommon(sBody)
-        Return res
+        Return SoapEnvelop_BuildCommon(sBody)
     End Function
 
     Private Function SoapEnvelop_BuildRejeitarGuia(p As RejeitarGuiaInput) As String
-        Dim res As String = String.Empty
         Dim sBody As String = String.Empty
         p.NifInterveniente = IIf(IsNothing(p.NifInterveniente), "", p.NifInterveniente)
         p.IdGuia.NumeroGuia = IIf(IsNothing(p.IdGuia.NumeroGuia), "", p.IdGuia.NumeroGuia)
@@ -1146,12 +1123,10 @@ Public Class Egar
         With p
             sBody = String.Format(sBody, MileriaTokenCertificacao, .NifInterveniente, .IdGuia.NumeroGuia, .IdGuia.CodigoVerificacao, SecurityElement.Escape(.Comentariodestinatario))
         End With
-        res = SoapEnvelop_BuildCommon(sBody)
-        Return res
+        Return SoapEnvelop_BuildCommon(sBody)
     End Function
 
     Private Function SoapEnvelop_BuildConfirmarCorrecaoGuia(p As ConfirmarCorrecaoGuiaInput) As String
-        Dim res As String = String.Empty
         Dim sBody As String = String.Empty
         p.NifInterveniente = IIf(IsNothing(p.NifInterveniente), "", p.NifInterveniente)
         p.IdGuia.NumeroGuia = IIf(IsNothing(p.IdGuia.NumeroGuia), "", p.IdGuia.NumeroGuia)
@@ -1172,12 +1147,10 @@ Public Class Egar
         With p
             sBody = String.Format(sBody, MileriaTokenCertificacao, .NifInterveniente, .IdGuia.NumeroGuia, .IdGuia.CodigoVerificacao)
         End With
-        res = SoapEnvelop_BuildCommon(sBody)
-        Return res
+        Return SoapEnvelop_BuildCommon(sBody)
     End Function
 
     Private Function SoapEnvelop_BuildNegarCorrecaoGuia(p As NegarCorrecaoGuiaInput) As String
-        Dim res As String = String.Empty
         Dim sBody As String = String.Empty
         p.NifInterveniente = IIf(IsNothing(p.NifInterveniente), "", p.NifInterveniente)
         p.IdGuia.NumeroGuia = IIf(IsNothing(p.IdGuia.NumeroGuia), "", p.IdGuia.NumeroGuia)
@@ -1199,12 +1172,10 @@ Public Class Egar
         With p
             sBody = String.Format(sBody, MileriaTokenCertificacao, .NifInterveniente, .IdGuia.NumeroGuia, .IdGuia.CodigoVerificacao, SecurityElement.Escape(.ComentarioRemetente))
         End With
-        res = SoapEnvelop_BuildCommon(sBody)
-        Return res
+        Return SoapEnvelop_BuildCommon(sBody)
     End Function
 
     Private Function SoapEnvelop_BuildConsultaDetalheGuia(p As ConsultaGuiaDetalheInput) As String
-        Dim res As String = String.Empty
         Dim sBody As String = String.Empty
         p.IdGuia.NumeroGuia = IIf(IsNothing(p.IdGuia.NumeroGuia), "", p.IdGuia.NumeroGuia)
         p.IdGuia.CodigoVerificacao = IIf(IsNothing(p.IdGuia.CodigoVerificacao), "", p.IdGuia.CodigoVerificacao)
@@ -1221,12 +1192,10 @@ Public Class Egar
         sBody &= "           </v2:consultarGuiaDetalhe>"
         sBody &= "       </soapenv:Body>"
         sBody = String.Format(sBody, MileriaTokenCertificacao, p.IdGuia.NumeroGuia, p.IdGuia.CodigoVerificacao)
-        res = SoapEnvelop_BuildCommon(sBody)
-        Return res
+        Return SoapEnvelop_BuildCommon(sBody)
     End Function
 
     Private Function SoapEnvelop_BuildAssociarGuia(p As AssociarGuiaInput) As String
-        Dim res As String = String.Empty
         Dim sBody As String = String.Empty
         p.NifInterveniente = IIf(IsNothing(p.NifInterveniente), "", p.NifInterveniente)
         p.IdGuia.NumeroGuia = IIf(IsNothing(p.IdGuia.NumeroGuia), "", p.IdGuia.NumeroGuia)
@@ -1249,8 +1218,7 @@ Public Class Egar
         With p
             sBody = String.Format(sBody, MileriaTokenCertificacao, .NifInterveniente, .IdGuia.NumeroGuia, .IdGuia.CodigoVerificacao, p.NumeroGuiaAssociada)
         End With
-        res = SoapEnvelop_BuildCommon(sBody)
-        Return res
+        Return SoapEnvelop_BuildCommon(sBody)
     End Function
 
     Private Function ExtraiResults_CommonResult(xmlresponse As XmlDocument) As Result
@@ -1561,7 +1529,6 @@ Public Class Egar
         Dim nresult As XmlNode
         Dim lsNodes As XmlNodeList
         Dim localns As LocalRecolhaRetomaGuia
-        Dim auxdouble As Double = 0
         resfinal = ExtraiResults_CommonResult(xmlresponse)
         res.ResTipo = resfinal.ResTipo
         res.ResErro = resfinal.ResErro
@@ -1620,7 +1587,6 @@ Public Class Egar
         Dim nresult As XmlNode
         Dim lsNodes As XmlNodeList
         Dim lsguia As Guia
-        Dim auxdouble As Double = 0
         resfinal = ExtraiResults_CommonResult(xmlresponse)
         res.ResTipo = resfinal.ResTipo
         res.ResErro = resfinal.ResErro
@@ -1645,7 +1611,6 @@ Public Class Egar
             End If
             lsNodes = xmlresponse.SelectNodes("//return/guias")
             For Each nresult In lsNodes
-                lsguia = New Guia
                 lsguia = ExtraiResults_CommonGuia(nresult, True)
                 res.Guias.Add(lsguia)
             Next
@@ -1798,16 +1763,11 @@ Public Class Egar
 
         Dim Caracter As String = ""
         Dim Pass As String = ""
-        Dim Desenpass As String = ""
-        Dim texto3 As String = ""
 
-        Dim longcont As Integer = 0
-
-        texto3 = texto
-        longcont = Len(texto)
+        Dim longcont As Integer = Len(texto)
 
         For j = 1 To longcont
-            Caracter = Mid(texto3, j, 1)
+            Caracter = Mid(texto, j, 1)
             Caracter = Asc(Caracter)
             Caracter = Caracter - 10 + 5
             Caracter = Chr(Caracter)
@@ -1817,9 +1777,7 @@ Public Class Egar
             Pass = Pass & Caracter
         Next j
 
-        Desenpass = Pass
-
-        Desencripta = Desenpass
+        Desencripta = Pass
 
     End Function
 
@@ -1827,15 +1785,11 @@ Public Class Egar
 
         Dim Caracter As String = ""
         Dim Pass As String = ""
-        Dim texto As String = ""
-        Dim Encriptado As String = ""
 
         Dim longcont As Integer = Len(Valor)
 
-        texto = Valor
-
         For j = 1 To longcont
-            Caracter = Mid(texto, j, 1)
+            Caracter = Mid(Valor, j, 1)
             Caracter = Asc(Caracter)
             Caracter = Caracter + 10 - 5
             Caracter = Chr(Caracter)
@@ -1845,9 +1799,7 @@ Public Class Egar
             Pass = Pass & Caracter
         Next j
 
-        Encriptado = Pass
-
-        Return Encriptado
+        Return Pass
     End Function
 
 End Class

@@ -630,8 +630,6 @@ Public Class SyncEgar
         End If
     End Function
     Private Function DbSysBuildConnectionString() As String
-        DbSysBuildConnectionString = String.Empty
-
         DbSysBuildConnectionString = String.Format(mConnstr, Me.mBDServer, Me.mBDBaseDados, Me.mBDUser, Me.mBDPassword)
 
     End Function
