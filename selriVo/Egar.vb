@@ -186,7 +186,7 @@ Public Class Egar
                 For Each ncguia As XmlNode In xnodes
                     Dim g As Guia = ExtraiResults_CommonGuia(ncguia, False)
 
-                    g.PdfOk = IIf(pdfOK = 0, False, True)
+                    g.PdfOk = pdfOK <> 0
                     Select Case p.Interveniente.ToUpper
                         Case "P"
                             If g.Remetente.Nif = MileriaNif Then
@@ -920,7 +920,7 @@ Public Class Egar
         End If
         If IsNothing(rdrR.NumPgl) Then
         Else
-            sResiduos &= "   <numPgl>" & rdrR.NumPgl.ToString.Trim & "</numPgl> "
+            sResiduos &= "   <numPgl>" & rdrR.NumPgl.Trim & "</numPgl> "
         End If
         If IsNothing(rdrR.Matricula) Then
         Else
