@@ -1528,7 +1528,7 @@ Public Class Egar
         Dim resfinal As Result
         Dim nresult As XmlNode
         Dim lsNodes As XmlNodeList
-        Dim localns As LocalRecolhaRetomaGuia
+        Dim localRecolha As LocalRecolhaRetomaGuia
         resfinal = ExtraiResults_CommonResult(xmlresponse)
         res.ResTipo = resfinal.ResTipo
         res.ResErro = resfinal.ResErro
@@ -1546,34 +1546,34 @@ Public Class Egar
 
             lsNodes = xmlresponse.SelectNodes("//return/locaisRecolhaRetoma")
             For Each nresult In lsNodes
-                localns = New LocalRecolhaRetomaGuia
+                localRecolha = New LocalRecolhaRetomaGuia
                 For Each nchild In nresult.ChildNodes
                     Select Case nchild.Name
                         Case "codigoAPA"
-                            localns.CodigoAPA = nchild.InnerText
+                            localRecolha.CodigoAPA = nchild.InnerText
                         Case "codigoFluxo"
-                            localns.CodigoFluxo = nchild.InnerText
+                            localRecolha.CodigoFluxo = nchild.InnerText
                         Case "codigoInterno"
-                            localns.CodigoInterno = nchild.InnerText
+                            localRecolha.CodigoInterno = nchild.InnerText
                         Case "codigoPostal"
-                            localns.CodigoPostal = nchild.InnerText
+                            localRecolha.CodigoPostal = nchild.InnerText
                         Case "codigoTipoPonto"
-                            localns.CodigoTipoPonto = nchild.InnerText
+                            localRecolha.CodigoTipoPonto = nchild.InnerText
                         Case "descricao"
-                            localns.Descricao = nchild.InnerText
+                            localRecolha.Descricao = nchild.InnerText
                         Case "latitude"
-                            localns.Latitude = nchild.InnerText
+                            localRecolha.Latitude = nchild.InnerText
                         Case "localidade"
-                            localns.Localidade = nchild.InnerText
+                            localRecolha.Localidade = nchild.InnerText
                         Case "longitude"
-                            localns.Longitude = nchild.InnerText
+                            localRecolha.Longitude = nchild.InnerText
                         Case "morada"
-                            localns.Morada = nchild.InnerText
+                            localRecolha.Morada = nchild.InnerText
                         Case "nif"
-                            localns.Nif = nchild.InnerText
+                            localRecolha.Nif = nchild.InnerText
                     End Select
                 Next
-                res.LocaisRecolha.Add(localns)
+                res.LocaisRecolha.Add(localRecolha)
             Next
         End If
 
